@@ -1,0 +1,44 @@
+Public Class ClassConnectDynamic
+
+    Private MdtAp As New SqlClient.SqlDataAdapter
+    Private mCon As New SqlClient.SqlConnection
+    Public gstrNameKarbar As String
+
+    Private Sub Connect(ByVal strConnection)
+        Dim myconnect As New rentetra.AppSetting
+
+        Dim mCmd As New SqlClient.SqlCommand
+        Dim mAp As New SqlClient.SqlDataAdapter
+
+        If InStr(strConnection, "Initial Catalog=;") <> 0 Then
+        Else
+            GstrConnection = strConnection
+        End If
+
+
+        mCon.ConnectionString = strConnection
+        mCon.Open()
+        mCmd.Connection = mCon
+        MdtAp.SelectCommand = mCmd
+    End Sub
+    Public Function GDtTB(ByVal strSql, ByVal strConnection) As DataTable
+        Dim mDt As New DataTable
+        Connect(strConnection)
+
+        MdtAp.SelectCommand.CommandText = strSql
+        MdtAp.SelectCommand.ExecuteNonQuery()
+        MdtAp.Fill(mDt)
+        mCon.Close()
+        Return mDt
+    End Function
+    Public Sub gAp(ByVal strSql, ByVal strConnection)
+        Dim mAp As New SqlClient.SqlDataAdapter
+        Dim mCmd As New SqlClient.SqlCommand
+        Connect(strConnection)
+        mCmd.Connection = mCon
+        mAp.SelectCommand = mCmd
+        mAp.SelectCommand.CommandText = strSql
+        mAp.SelectCommand.ExecuteNonQuery()
+        mCon.Close()
+    End Sub
+End Class

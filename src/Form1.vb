@@ -1,0 +1,51 @@
+Imports DevComponents.DotNetBar
+
+Public Class Form1
+    Private Sub Form1_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
+       
+    End Sub
+    Private Sub clickButton()
+        Dim frm As New frmFactorForoosh
+        frm.Show()
+
+    End Sub
+    Private Sub clickButton2()
+        Dim frm As New frmDaryaft
+        frm.Show()
+
+    End Sub
+    ''' <summary>
+    ''' Only the names "cal" and "note" get click handlers, and each click opens a new window.
+    ''' </summary>
+    Private Function CreateNewPanel(ByVal navPane As NavigationPane, paneTitle As String, paneName As String, image_Renamed As Image) As ButtonItem
+
+        Dim bi As ButtonItem
+        bi = Nothing
+        bi = New ButtonItem()
+
+        bi.ButtonStyle = eButtonStyle.ImageAndText
+        bi.Image = image_Renamed
+        bi.Name = paneName
+        bi.OptionGroup = "navBar"
+        bi.Text = paneTitle
+        If (paneName = "cal") Then
+            AddHandler bi.Click, AddressOf clickButton
+        ElseIf (paneName = "note") Then
+            AddHandler bi.Click, AddressOf clickButton2
+        End If
+
+        navPane.Items.Add(bi)
+        ' Recalculating the layout makes the new item appear in the pane at once.
+        navPane.RecalcLayout()
+
+        Return bi
+    End Function
+    Private Sub DataGridView1_CellContentClick(sender As System.Object, e As System.Windows.Forms.DataGridViewCellEventArgs) Handles DataGridView1.CellContentClick
+
+    End Sub
+
+    Private Sub DataGridView1_TextChanged(sender As System.Object, e As System.EventArgs) Handles DataGridView1.TextChanged
+        ' This message box appears on every text change of the grid.
+        MsgBox("textchange")
+    End Sub
+End Class

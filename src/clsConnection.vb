@@ -1,0 +1,66 @@
+Public Class clsConnection
+    Dim MdtAp As New SqlClient.SqlDataAdapter
+    Dim mCon As New SqlClient.SqlConnection
+    Public gstrNameKarbar As String
+
+
+    ''' <summary>
+    ''' Opens the shared mCon with GstrConnection. mCon must be closed before this is called again,
+    ''' because opening an already open connection throws.
+    ''' </summary>
+    Sub Connect()
+
+        '// در این قسمت مشخصات کاربر برای ارتباط با سرور قرار داده شده است
+        Dim Setting As New AppSetting
+        Dim CmdF As New SqlClient.SqlCommand
+        Dim Mdtap As New SqlClient.SqlDataAdapter
+
+
+        GstrConnection = GstrConnection
+        mCon.ConnectionString = GstrConnection
+
+
+        mCon.Open()
+
+        CmdF.Connection = mCon
+        ' GDtTB runs its query through this command, which carries the open connection.
+        Me.MdtAp.SelectCommand = CmdF
+    End Sub
+
+
+    Function GDtTB(ByVal strSql) As DataTable
+
+        Dim DtTb As New DataTable
+
+        '===================
+        Connect()
+        '===================
+        Me.MdtAp.SelectCommand.CommandText = strSql
+        Me.MdtAp.SelectCommand.ExecuteNonQuery()
+        Me.MdtAp.Fill(DtTb)
+        ' Fill leaves an already open connection open, so it is closed here.
+        mCon.Close()
+
+        GDtTB = DtTb
+
+    End Function
+
+    ''' <summary>
+    ''' Runs strSql as a command and returns no rows. Errors reach the caller.
+    ''' </summary>
+    Sub gAp(ByVal strSql)
+
+        Dim Mda As New SqlClient.SqlDataAdapter
+        Dim CmdF As New SqlClient.SqlCommand
+
+        Connect()
+        CmdF.Connection = mCon
+        Mda.SelectCommand = CmdF
+        Mda.SelectCommand.CommandText = strSql
+        Mda.SelectCommand.ExecuteNonQuery()
+        mCon.Close()
+
+    End Sub
+
+
+End Class
