@@ -1,3 +1,4 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class Form1
     Inherits DevComponents.DotNetBar.Office2007Form
 
@@ -27,6 +28,7 @@ Partial Class Form1
         Me.Column3 = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.Column4 = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.Button1 = New System.Windows.Forms.Button()
+        Me.NavigationPane1 = New DevComponents.DotNetBar.NavigationPane()
         CType(Me.DataGridView1, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()
         '
@@ -68,11 +70,19 @@ Partial Class Form1
         Me.Button1.Text = "Button1"
         Me.Button1.UseVisualStyleBackColor = True
         '
+        'NavigationPane1
+        '
+        Me.NavigationPane1.Dock = System.Windows.Forms.DockStyle.Right
+        Me.NavigationPane1.Name = "NavigationPane1"
+        Me.NavigationPane1.Size = New System.Drawing.Size(120, 535)
+        Me.NavigationPane1.TabIndex = 2
+        '
         'Form1
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(599, 535)
+        Me.Controls.Add(Me.NavigationPane1)
         Me.Controls.Add(Me.Button1)
         Me.Controls.Add(Me.DataGridView1)
         Me.DoubleBuffered = True
@@ -90,4 +100,5 @@ Partial Class Form1
     Friend WithEvents Column3 As System.Windows.Forms.DataGridViewTextBoxColumn
     Friend WithEvents Column4 As System.Windows.Forms.DataGridViewTextBoxColumn
     Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents NavigationPane1 As DevComponents.DotNetBar.NavigationPane
 End Class

@@ -2,7 +2,8 @@ Imports DevComponents.DotNetBar
 
 Public Class Form1
     Private Sub Form1_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
-       
+        CreateNewPanel(NavigationPane1, "فاکتور فروش", "cal", Nothing)
+        CreateNewPanel(NavigationPane1, "دریافت", "note", Nothing)
     End Sub
     Private Sub clickButton()
         Dim frm As New frmFactorForoosh

@@ -32,7 +32,7 @@ Public Class frmSupportApi
         End Property
     End Class
 
-    Private ReadOnly _apiBaseUrl As String = "http://softphone.example/"
+    Private ReadOnly _apiBaseUrl As String = My.Settings.SupportApiUrl
     Private ReadOnly _apiToken As String = "YOUR_API_TOKEN"
     Private ReadOnly _serializer As New JavaScriptSerializer()
     Private _currentItems As New List(Of SupportItem)()

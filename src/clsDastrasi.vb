@@ -1,0 +1,2 @@
+Public Class clsDastrasi
+End Class

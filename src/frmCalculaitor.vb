@@ -1,0 +1,7 @@
+Public Class frmCalculaitor
+    Inherits frmBaseForm
+
+    Public Sub New()
+        Text = "ماشین حساب"
+    End Sub
+End Class
