@@ -21,7 +21,7 @@ Public Class frmRobotClientServer
         Dim RdrStore As SqlClient.SqlDataReader
         Dim CmdStore As New SqlClient.SqlCommand
         Dim DtTemp As New DataTable
-        Dim StrConLocal = ""
+        Dim StrConLocal = New clsTools().gstrConnection
 
         If Not StrConLocal = "No Result" Then
             ConStore.ConnectionString = StrConLocal
@@ -68,7 +68,7 @@ Public Class frmRobotClientServer
     Public Shared Function ExecuteStore(ByVal nameStore As String, ByVal ShomareMoshtari As String, ByVal paramsNames As List(Of String), ByVal paramsValues As List(Of Object), ByVal outs As List(Of String), ByVal sqlDbTypes As List(Of Tuple(Of SqlDbType, Integer))) As SqlCommand
         Dim ConStore As New SqlClient.SqlConnection
         Dim CmdStore As New SqlClient.SqlCommand
-        Dim StrConLocal = ""
+        Dim StrConLocal = New clsTools().gstrConnection
 
         If Not StrConLocal = "No Result" Then
             ConStore.ConnectionString = StrConLocal

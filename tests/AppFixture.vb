@@ -76,3 +76,10 @@ Public Class BoxAnswer
         timer.Dispose()
     End Sub
 End Class
+
+Public Module Ui
+    ''' <summary>Raises a control's event as a user's click, key or focus change would, through its protected On... method.</summary>
+    Public Sub Raise(control As Control, onMethod As String, e As EventArgs)
+        control.GetType().GetMethod(onMethod, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(control, {e})
+    End Sub
+End Module

@@ -148,6 +148,21 @@ Namespace Controls
 
     Public Class DataGridViewX
         Inherits DataGridView
+        Private raisingValueChanged As Boolean
+
+        ''' <summary>
+        ''' One committed edit raises CellValueChanged once: Mono's grid commits the open edit again
+        ''' when a handler of this event sets DataSource, which would raise it without end.
+        ''' </summary>
+        Protected Overrides Sub OnCellValueChanged(e As DataGridViewCellEventArgs)
+            If raisingValueChanged Then Return
+            raisingValueChanged = True
+            Try
+                MyBase.OnCellValueChanged(e)
+            Finally
+                raisingValueChanged = False
+            End Try
+        End Sub
     End Class
 
     ''' <summary>A button column whose Click is raised when one of its cells is clicked.</summary>

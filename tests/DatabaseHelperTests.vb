@@ -1,0 +1,80 @@
+Imports System.Data.SqlClient
+Imports rentetra
+
+''' <summary>Job 10: each helper class runs its command on its own connection source and reads real rows.</summary>
+<Collection("App")>
+Public Class DatabaseHelperTests
+
+    <Fact>
+    Public Sub EveryHelperReadsRealRowsThroughItsOwnConnection()
+        Dim main = Program.GstrConnection
+        Dim cls As New Class1
+        cls.gAp("INSERT INTO tblMarkaz1 (fldCode, fldSharh) VALUES ('H1', 'مرکز')")
+        Const query = "SELECT fldSharh FROM tblMarkaz1 WHERE fldCode = 'H1'"
+        Assert.Equal("مرکز", cls.GDtTB(query).Rows(0)(0))
+        Dim connection As New clsConnection
+        connection.gAp("UPDATE tblMarkaz1 SET fldSharh = 'مرکز یک' WHERE fldCode = 'H1'")
+        Assert.Equal("مرکز یک", connection.GDtTB(query).Rows(0)(0))
+        Assert.Equal("مرکز یک", New ClassConnectDynamic().GDtTB(query, main).Rows(0)(0))
+        Assert.Equal("مرکز یک", New clsConnectionDynamic().GDtTB(query, main).Rows(0)(0))
+        Assert.Equal("مرکز یک", New ConnectServer().GDtTB(query).Rows(0)(0))
+
+        Dim class4 As New Class4
+        class4.gAp("INSERT INTO tblMarkaz1 (fldCode, fldSharh) VALUES ('H2', 'انبار')", main)
+        Assert.Equal(2, class4.GDtTB("SELECT * FROM tblMarkaz1 WHERE fldCode LIKE 'H%'", main).Rows.Count)
+        Assert.Equal("انبار", class4.SingleSelect("SELECT fldSharh FROM tblMarkaz1 WHERE fldCode = 'H2'", main))
+        Assert.Null(class4.SingleSelect("SELECT fldSharh FROM tblMarkaz1 WHERE fldCode = 'none'", main))
+        Assert.Equal(2, class4.SelectDb("SELECT fldCode FROM tblMarkaz1 WHERE fldCode LIKE 'H%' ORDER BY fldCode", main).Rows.Count)
+        Assert.InRange(class4.GetRandom(1, 3), 1, 2)
+
+        ' Class_moadian sends a data source other than "." unchanged, so it reaches the stand-in.
+        Dim moadian As New Class_moadian
+        moadian.gAp("DELETE FROM tblMarkaz1 WHERE fldCode = 'H2'", main)
+        Assert.Equal(1, moadian.GDtTB("SELECT * FROM tblMarkaz1 WHERE fldCode LIKE 'H%'", main).Rows.Count)
+        Assert.Equal("مرکز یک", moadian.SingleSelect(query, main))
+        Assert.Equal("مرکز یک", moadian.SelectDb(query, main).Rows(0)(0))
+
+        ' The online database is a catalog of its own.
+        Call New ClsConnectWeb().gAp("INSERT INTO smsBankExcept (fldShomareHesab) VALUES ('web-1')")
+        Assert.Equal("web-1", New clsWeb().GDtTB("SELECT fldShomareHesab FROM smsBankExcept").Rows(0)(0))
+        Call New clsWeb().gAp("UPDATE smsBankExcept SET fldShomareHesab = 'web-2'")
+        Assert.Equal("web-2", New ClsConnectWeb().GDtTB("SELECT fldShomareHesab FROM smsBankExcept").Rows(0)(0))
+        Assert.Empty(cls.GDtTB("SELECT * FROM smsBankExcept WHERE fldShomareHesab LIKE 'web%'").Rows)
+
+        ' A year's own database, and its control panel.
+        cls.gdtApBastan("Mali1401", "INSERT INTO tblMarkaz2 (fldCode, fldSharh) VALUES ('Y1', 'سال قبل')")
+        Assert.Equal("سال قبل", cls.gdtTbBastan("Mali1401", "SELECT fldSharh FROM tblMarkaz2").Rows(0)(0))
+        Assert.Equal(1L, cls.ShomareEftetahieEftetahie(1401, "fldShomareEftetahie"))
+
+        Dim helper As New SqlHelper(main)
+        Assert.True(helper.TryToConnect())
+        Assert.False(helper.IsOpen)
+        Assert.True(helper.IsConnection)
+        Assert.True(helper.IsOpen)
+    End Sub
+
+    <Fact>
+    Public Sub SendTableHandsTheRowsToTheProcedure()
+        Dim server As New ConnectServer
+        server.gAp("CREATE TYPE CustomerRows AS TABLE (fldCode nvarchar(10), fldSharh nvarchar(100))")
+        server.gAp("CREATE PROCEDURE SaveCustomers @tblCustomers CustomerRows READONLY AS BEGIN INSERT INTO tblMarkaz2 (fldCode, fldSharh) SELECT fldCode, fldSharh FROM @tblCustomers; END")
+        Dim rows As New DataTable
+        rows.Columns.Add("fldCode")
+        rows.Columns.Add("fldSharh")
+        rows.Rows.Add("C1", "مشتری یک")
+        rows.Rows.Add("C2", "مشتری دو")
+        server.SendTable(rows, "SaveCustomers")
+        Assert.Equal({"مشتری یک", "مشتری دو"}, server.GDtTB("SELECT fldSharh FROM tblMarkaz2 WHERE fldCode LIKE 'C%' ORDER BY fldCode").
+                     Rows.Cast(Of DataRow)().Select(Function(r) r(0)))
+    End Sub
+
+    <Fact>
+    Public Sub ErrorsReachTheCallerOrTheUserAsEachHelperSays()
+        Dim ex = Assert.Throws(Of SqlException)(Sub() Call New Class1().gAp("UPDATE noSuchTable SET x = 1"))
+        Assert.Contains("no such table", ex.Message)
+        Using box As New BoxAnswer(DialogResult.OK)
+            Assert.Null(New clsWeb().GDtTB("SELECT * FROM noSuchTable"))
+            Assert.Contains("خطا در اتصال به سرور", box.Texts.Single())
+        End Using
+    End Sub
+End Class
