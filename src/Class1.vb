@@ -102,7 +102,7 @@ Public Class Class1
             bindExcell = dtbl_program
         Catch exception1 As Exception
             FMessegeBox.FarsiMessegeBox.Show(exception1.Message, "نرم افزار حسابداری نمونه", FMessegeBoxButtons.OK, FMessegeBoxIcons.Error)
-            pcn.Close()
+            pcn?.Close()
             bindExcell = dtbl_program
         End Try
     End Function

@@ -1,7 +1,7 @@
 Imports System.Data.OleDb
 
 Module moNewTypeToConnectForDBF
-    Public dBaseConnection As New OleDbConnection
+    Public dBaseConnection As OleDbConnection
 
     Public Function getdbasetable(ByVal SqlString As String, ByVal Adress As String) As DataTable
         Dim dt77 As New DataTable()

@@ -1,6 +1,6 @@
 Imports rentetra
 
-''' <summary>Jobs 1-4, 12 and 13: the main window, the F5 calculator, the close question, amounts in words, settings.</summary>
+''' <summary>Jobs 1-4 and 12-15: start, main window, F5 calculator, close question, amounts in words, settings, keyboard, OLE DB.</summary>
 <Collection("App")>
 Public Class ProgramTests
 
@@ -16,14 +16,25 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub F5OpensTheCalculator()
-        HotKeyManager.Instance.RegisterHotKey()
-        Dim keyDown As New Message With {.Msg = &H100, .WParam = New IntPtr(Keys.F5)}
-        Assert.True(Application.FilterMessage(keyDown))
+    Public Sub StartRunsTheNamedWindowWhereF5OpensTheCalculator()
+        Dim start As New Threading.Thread(Sub() Program.Main({"Form3"}))
+        start.SetApartmentState(Threading.ApartmentState.STA)
+        start.Start()
+        Dim main As Form = Nothing
+        For wait = 1 To 100
+            main = Application.OpenForms.OfType(Of Form3)().FirstOrDefault()
+            If main IsNot Nothing AndAlso main.IsHandleCreated Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Dim f5 As New Message With {.Msg = &H100, .WParam = New IntPtr(Keys.F5)}
+        Dim f6 As New Message With {.Msg = &H100, .WParam = New IntPtr(Keys.F6)}
+        Assert.Equal({True, False}, CType(main.Invoke(Function() {Application.FilterMessage(f5), Application.FilterMessage(f6)}), Boolean()))
         Dim calculator = Application.OpenForms.OfType(Of frmCalculaitor)().Single()
-        calculator.Close()
-        Dim otherKey As New Message With {.Msg = &H100, .WParam = New IntPtr(Keys.F6)}
-        Assert.False(Application.FilterMessage(otherKey))
+        main.Invoke(Sub()
+                        calculator.Close()
+                        main.Close()
+                    End Sub)
+        Assert.True(start.Join(10000))
     End Sub
 
     <Fact>
@@ -54,5 +65,20 @@ Public Class ProgramTests
         Dim setting As New AppSetting
         setting.SaveConnectionString("SavedByTest", "Data Source=127.0.0.1,14331;Initial Catalog=Mali1402")
         Assert.Equal("Data Source=127.0.0.1,14331;Initial Catalog=Mali1402", New AppSetting().GetConnectionString("SavedByTest"))
+    End Sub
+
+    <Fact>
+    Public Sub FarsiLayoutAndCulture()
+        Assert.Equal("fa-IR", Classes.Helpers.LanguageHelper.GetFaCultureInfo().Name)
+        Classes.Helpers.LanguageHelper.ToFarsiLayout()
+    End Sub
+
+    <Fact>
+    Public Sub ExcelAndDBaseReadingShowTheirErrorAndGiveAnEmptyTable()
+        Using box As New BoxAnswer(DialogResult.OK)
+            Assert.Empty(New Class1().bindExcell("/tmp/none.xls", "SELECT * FROM [Sheet1$]").Rows)
+            moNewTypeToConnectForDBF.OpendBConnection("/tmp")
+            Assert.Equal({"نرم افزار حسابداری نمونه", "Error"}, box.Texts.Select(Function(t) t.Split(":"c)(0)))
+        End Using
     End Sub
 End Class
