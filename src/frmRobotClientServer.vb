@@ -125,6 +125,8 @@ Public Class frmRobotClientServer
 
         rowSanadServer = GtblForooshe.Rows.Count
         For rowSanad = 0 To rowSanadServer - 1
+            ' An invoice without a receipt takes no amounts or cheques from the invoice before it.
+            lngMablaghNaghdDaryaft = 0 : lngMablaghBankDaryaft = 0 : lngMablaghBankDaryaft2 = 0 : lngMablaghBankDaryaft3 = 0 : lngMablaghTakhfifDaryaft = 0 : lngMablaghCheckHa = 0 : HasShomareCheck = 0
 
             ' Underscores are removed before parsing. If the text still isn't a whole number,
             ' TryParse sets the date to 0 and 0 is what is sent.

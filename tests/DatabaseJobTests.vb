@@ -84,9 +84,11 @@ Public Class DatabaseJobTests
     Public Sub OfflineTransferCopiesEachBranchInvoiceOnceAndLinksBothNumbers()
         Dim branch = Program.gstrConnectionBastan1 & "Shobe1" & Program.gstrConnectionBastan2
         Dim shobe As New Class4
+        ' Invoice 7 has two lines and a receipt with two cheques; invoice 8, after it, has no receipt.
         shobe.gAp("INSERT INTO tblForoosh (fldShomareFactorForoosh, fldShomareSanad, fldDate, fldSharhFactor) VALUES (7, 70, 14030512, '')", branch)
-        For Each line In {"1, 'K1', 400000, 36000", "2, 'K2', 600000, 54000"}
-            shobe.gAp("INSERT INTO tblRizeForoosh (fldShomareSanad, fldShomareFactor, fldCodeTafsili, fldRadif, fldCodeKala, fldFeeKolBadAzTakhfif, fldArzeshAfzode) VALUES (70, 7, '2001', " & line & ")", branch)
+        shobe.gAp("INSERT INTO tblForoosh (fldShomareFactorForoosh, fldShomareSanad, fldDate, fldSharhFactor) VALUES (8, 80, 14030513, '')", branch)
+        For Each line In {"70, 7, '2001', 1, 'K1', 400000, 36000", "70, 7, '2001', 2, 'K2', 600000, 54000", "80, 8, '2001', 1, 'K3', 100000, 9000"}
+            shobe.gAp("INSERT INTO tblRizeForoosh (fldShomareSanad, fldShomareFactor, fldCodeTafsili, fldRadif, fldCodeKala, fldFeeKolBadAzTakhfif, fldArzeshAfzode) VALUES (" & line & ")", branch)
         Next
         shobe.gAp("INSERT INTO tblDaryaft (fldShomareDaryaft, fldShomareSanad, fldDate, fldNaghd, fldCodeMoinSandoogh, fldMablaghCheck) VALUES (3, 70, 14030512, 500000, '1101', 2500000)", branch)
         For Each cheque In {"'C-1', '1403/06/01'", "'C-2', '1403/07/01'"}
@@ -123,5 +125,7 @@ Public Class DatabaseJobTests
         Assert.Equal({"C-1|14030601|1250000|2001", "C-2|14030701|1250000|2001"},
                      db.GDtTB("SELECT fldShomareCheck, fldDateSarResid, fldMablagh, fldCodeSahebeCheck FROM tblCheckeDaryafti WHERE fldShomareDaryaft = " & receipt("fldShomareDaryaft") & " ORDER BY fldShomareCheck").
                      Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)))
+        Dim second = db.GDtTB("SELECT fldShomareSanad FROM tblForoosh WHERE fldShomareFactorClient = 8").Rows(0)(0)
+        Assert.Empty(db.GDtTB("SELECT * FROM tblDaryaft WHERE fldShomareSanad = " & second).Rows)
     End Sub
 End Class
