@@ -34,7 +34,9 @@ Public Class AppFixture
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each p In servers
             p.Kill()
+            p.WaitForExit()
         Next
+        Directory.Delete(DataFolder, True)
     End Sub
 End Class
 

@@ -163,6 +163,15 @@ Namespace Controls
                 raisingValueChanged = False
             End Try
         End Sub
+
+        ''' <summary>
+        ''' Enter commits the edit. Mono's grid would then also move down to a row that a
+        ''' CellValueChanged handler may have just bound away, and fail.
+        ''' </summary>
+        Protected Overrides Function ProcessDialogKey(keyData As Keys) As Boolean
+            If keyData = Keys.Enter AndAlso IsCurrentCellInEditMode Then Return EndEdit()
+            Return MyBase.ProcessDialogKey(keyData)
+        End Function
     End Class
 
     ''' <summary>A button column whose Click is raised when one of its cells is clicked.</summary>
