@@ -1,3 +1,4 @@
+' Part of the SQL Server stand-in (see Program.vb): runs batches, RPC calls and stored procedures in SQLite.
 Imports System.Data
 Imports System.Text.RegularExpressions
 Imports Microsoft.Data.Sqlite

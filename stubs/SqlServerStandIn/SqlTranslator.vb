@@ -1,3 +1,4 @@
+' Part of the SQL Server stand-in (see Program.vb): T-SQL rewritten for SQLite, and the SQL types.
 Imports System.Globalization
 Imports System.Text
 Imports System.Text.RegularExpressions

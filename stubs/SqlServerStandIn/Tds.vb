@@ -1,3 +1,4 @@
+' Part of the SQL Server stand-in (see Program.vb): the TDS packets and tokens that SqlClient exchanges.
 Imports System.IO
 Imports System.Net.Sockets
 Imports System.Numerics
