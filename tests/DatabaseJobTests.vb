@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports rentetra
 
 ''' <summary>Jobs 5, 7, 8, 9 and 11: the windows and classes that work on the database, end to end.</summary>
