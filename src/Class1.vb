@@ -173,7 +173,7 @@ Public Class Class1
         ' Throws if the source tblPaye has no rows.
         With dttb.Rows(0)
             Class1.gdtApBastan("Sanavat", "Update tblPaye Set fldKol='" & SqlText(.Item("fldKOl")) & "' ,fldMoin='" & SqlText(.Item("fldMoin")) &
-             "',fldTafzili='" & SqlText(.Item("fldMarkaz1")) & "',fldMarkaz2='" & SqlText(.Item("fldMarkaz2")) & "'")
+             "',fldTafzili='" & SqlText(.Item("fldTafzili")) & "',fldMarkaz1='" & SqlText(.Item("fldMarkaz1")) & "',fldMarkaz2='" & SqlText(.Item("fldMarkaz2")) & "'")
         End With
     End Sub
 

@@ -66,7 +66,7 @@ Public Class DatabaseJobTests
         year.gAp("INSERT INTO tblTafzili (fldCodeTafzili, fldSharheTafzili) VALUES ('2001', 'مشتری')", mali)
         year.gAp("INSERT INTO tblMarkaz1 (fldCode, fldSharh) VALUES ('M1', 'مرکز یک')", mali)
         year.gAp("INSERT INTO tblMarkaz2 (fldCode, fldSharh) VALUES ('M2', 'مرکز دو')", mali)
-        year.gAp("UPDATE tblPaye SET fldKol = '11', fldMoin = '1101', fldMarkaz1 = 'M1', fldMarkaz2 = 'M2'", mali)
+        year.gAp("UPDATE tblPaye SET fldKol = '11', fldMoin = '1101', fldTafzili = '20001', fldMarkaz1 = 'M1', fldMarkaz2 = 'M2'", mali)
 
         db.UpdateSaleJariForSanavat("1402")
         db.UpdateSaleJariForSanavat("1402")
@@ -76,7 +76,7 @@ Public Class DatabaseJobTests
         Assert.Equal({"1101|صندوق"}, sanavat("SELECT fldCodeHesab, fldSharheHesab FROM tblKolMoin"))
         Assert.Equal({"2001|مشتری"}, sanavat("SELECT fldCodeTafzili, fldSharheTafzili FROM tblTafzili"))
         Assert.Equal({"M1|مرکز یک|M2|مرکز دو"}, sanavat("SELECT a.fldCode, a.fldSharh, b.fldCode, b.fldSharh FROM tblMarkaz1 a, tblMarkaz2 b"))
-        Assert.Equal({"11|1101|M2"}, sanavat("SELECT fldKol, fldMoin, fldMarkaz2 FROM tblPaye"))
+        Assert.Equal({"11|1101|20001|M1|M2"}, sanavat("SELECT fldKol, fldMoin, fldTafzili, fldMarkaz1, fldMarkaz2 FROM tblPaye"))
     End Sub
 
     <Fact>
