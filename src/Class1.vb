@@ -21,10 +21,9 @@ Public Class Class1
         Con1.Open()
         Com.Connection = Con1
         MdtAp.SelectCommand = Com
-        Dim Num As Integer
         MdtAp.SelectCommand.CommandText = strSql
-        Num = MdtAp.SelectCommand.ExecuteNonQuery()
         MdtAp.Fill(MdtTb)
+        Con1.Close()
         Return MdtTb
     End Function
 
@@ -62,21 +61,23 @@ Public Class Class1
         Dim strSql As String
         '////////////////////////////////////
         sqlConSanavat.ConnectionString = gstrConnectionBastan1 & "Sanavat" & gstrConnectionBastan2
-        sqlConSanavat.Open()
-        sqlComSanavat.Connection = sqlConSanavat
-        sqlApSanavat.SelectCommand = sqlComSanavat
-        ' The source rows are read through a separate Class1 instance; the archive connection
-        ' opened above is used only for the inserts.
-        dtTB = Class1.gdtTbBastan("Mali" & strLastYear, "Select * from tblMarkaz2")
-        NumberRows = dtTB.Rows.Count
-        For i = 0 To NumberRows - 1
-            With dtTB.Rows(i)
-                strSql = "Insert Into tblMarkaz2 (fldCode,fldSharh) Values('" & SqlText(.Item("fldCode")) &
-                "','" & SqlText(.Item("fldSharh")) & "')"
-                sqlApSanavat.SelectCommand.CommandText = strSql
-                sqlApSanavat.SelectCommand.ExecuteNonQuery()
-            End With
-        Next
+        Using sqlConSanavat
+            sqlConSanavat.Open()
+            sqlComSanavat.Connection = sqlConSanavat
+            sqlApSanavat.SelectCommand = sqlComSanavat
+            ' The source rows are read through a separate Class1 instance; the archive connection
+            ' opened above is used only for the inserts.
+            dtTB = Class1.gdtTbBastan("Mali" & strLastYear, "Select * from tblMarkaz2")
+            NumberRows = dtTB.Rows.Count
+            For i = 0 To NumberRows - 1
+                With dtTB.Rows(i)
+                    strSql = "Insert Into tblMarkaz2 (fldCode,fldSharh) Values('" & SqlText(.Item("fldCode")) &
+                    "','" & SqlText(.Item("fldSharh")) & "')"
+                    sqlApSanavat.SelectCommand.CommandText = strSql
+                    sqlApSanavat.SelectCommand.ExecuteNonQuery()
+                End With
+            Next
+        End Using
     End Sub
 
     ''' <summary>
@@ -118,19 +119,21 @@ Public Class Class1
         Dim strSql As String
         '////////////////////////////////////
         sqlConSanavat.ConnectionString = gstrConnectionBastan1 & "Sanavat" & gstrConnectionBastan2
-        sqlConSanavat.Open()
-        sqlComSanavat.Connection = sqlConSanavat
-        sqlApSanavat.SelectCommand = sqlComSanavat
-        dtTB = Class1.gdtTbBastan("Mali" & strLastYear, "Select * from tblMarkaz1")
-        NumberRows = dtTB.Rows.Count
-        For i = 0 To NumberRows - 1
-            With dtTB.Rows(i)
-                strSql = "Insert Into tblMarkaz1 (fldCode,fldSharh) Values('" & SqlText(.Item("fldCode")) &
-                "','" & SqlText(.Item("fldSharh")) & "')"
-                sqlApSanavat.SelectCommand.CommandText = strSql
-                sqlApSanavat.SelectCommand.ExecuteNonQuery()
-            End With
-        Next
+        Using sqlConSanavat
+            sqlConSanavat.Open()
+            sqlComSanavat.Connection = sqlConSanavat
+            sqlApSanavat.SelectCommand = sqlComSanavat
+            dtTB = Class1.gdtTbBastan("Mali" & strLastYear, "Select * from tblMarkaz1")
+            NumberRows = dtTB.Rows.Count
+            For i = 0 To NumberRows - 1
+                With dtTB.Rows(i)
+                    strSql = "Insert Into tblMarkaz1 (fldCode,fldSharh) Values('" & SqlText(.Item("fldCode")) &
+                    "','" & SqlText(.Item("fldSharh")) & "')"
+                    sqlApSanavat.SelectCommand.CommandText = strSql
+                    sqlApSanavat.SelectCommand.ExecuteNonQuery()
+                End With
+            Next
+        End Using
     End Sub
 
 
@@ -145,19 +148,21 @@ Public Class Class1
         Dim strSql As String
         '////////////////////////////////////
         sqlConSanavat.ConnectionString = gstrConnectionBastan1 & "Sanavat" & gstrConnectionBastan2
-        sqlConSanavat.Open()
-        sqlComSanavat.Connection = sqlConSanavat
-        sqlApSanavat.SelectCommand = sqlComSanavat
-        dtTB = Class1.gdtTbBastan("Mali" & strLastYear, "Select * from tblTafzili")
-        NumberRows = dtTB.Rows.Count
-        For i = 0 To NumberRows - 1
-            With dtTB.Rows(i)
-                strSql = "Insert Into tblTafzili (fldNoeHesab,fldSharheTafzili,fldCodeTafzili,fldCodeNoe) Values('" & SqlText(.Item("fldNoeHesab")) &
-                "','" & SqlText(.Item("fldSharheTafzili")) & "','" & SqlText(.Item("fldCodeTafzili")) & "','" & SqlText(.Item("fldCodeNoe")) & "')"
-                sqlApSanavat.SelectCommand.CommandText = strSql
-                sqlApSanavat.SelectCommand.ExecuteNonQuery()
-            End With
-        Next
+        Using sqlConSanavat
+            sqlConSanavat.Open()
+            sqlComSanavat.Connection = sqlConSanavat
+            sqlApSanavat.SelectCommand = sqlComSanavat
+            dtTB = Class1.gdtTbBastan("Mali" & strLastYear, "Select * from tblTafzili")
+            NumberRows = dtTB.Rows.Count
+            For i = 0 To NumberRows - 1
+                With dtTB.Rows(i)
+                    strSql = "Insert Into tblTafzili (fldNoeHesab,fldSharheTafzili,fldCodeTafzili,fldCodeNoe) Values('" & SqlText(.Item("fldNoeHesab")) &
+                    "','" & SqlText(.Item("fldSharheTafzili")) & "','" & SqlText(.Item("fldCodeTafzili")) & "','" & SqlText(.Item("fldCodeNoe")) & "')"
+                    sqlApSanavat.SelectCommand.CommandText = strSql
+                    sqlApSanavat.SelectCommand.ExecuteNonQuery()
+                End With
+            Next
+        End Using
     End Sub
 
     ''' <summary>
@@ -188,19 +193,21 @@ Public Class Class1
         Dim strSql As String
         '////////////////////////////////////
         sqlConSanavat.ConnectionString = gstrConnectionBastan1 & "Sanavat" & gstrConnectionBastan2
-        sqlConSanavat.Open()
-        sqlComSanavat.Connection = sqlConSanavat
-        sqlApSanavat.SelectCommand = sqlComSanavat
-        dtTB = Class1.gdtTbBastan("Mali" & strLastYear, "Select * from tblKolMoin")
-        NumberRows = dtTB.Rows.Count
-        For i = 0 To NumberRows - 1
-            With dtTB.Rows(i)
-                strSql = "Insert Into tblKolMoin (fldCodeHesab,fldSharheHesab,fldNoeHesab,fldCodeNoeHesab,fldMarkazFirst,fldMarkazSecond) Values('" & SqlText(.Item("fldCodeHesab")) &
-                  "','" & SqlText(.Item("fldSharheHesab")) & "','" & SqlText(.Item("fldNoeHesab")) & "','" & SqlText(.Item("fldCodeNoeHesab")) & "','" & SqlText(.Item("fldMarkazFirst")) & "','" & SqlText(.Item("fldMarkazSecond")) & "')"
-                sqlApSanavat.SelectCommand.CommandText = strSql
-                sqlApSanavat.SelectCommand.ExecuteNonQuery()
-            End With
-        Next
+        Using sqlConSanavat
+            sqlConSanavat.Open()
+            sqlComSanavat.Connection = sqlConSanavat
+            sqlApSanavat.SelectCommand = sqlComSanavat
+            dtTB = Class1.gdtTbBastan("Mali" & strLastYear, "Select * from tblKolMoin")
+            NumberRows = dtTB.Rows.Count
+            For i = 0 To NumberRows - 1
+                With dtTB.Rows(i)
+                    strSql = "Insert Into tblKolMoin (fldCodeHesab,fldSharheHesab,fldNoeHesab,fldCodeNoeHesab,fldMarkazFirst,fldMarkazSecond) Values('" & SqlText(.Item("fldCodeHesab")) &
+                      "','" & SqlText(.Item("fldSharheHesab")) & "','" & SqlText(.Item("fldNoeHesab")) & "','" & SqlText(.Item("fldCodeNoeHesab")) & "','" & SqlText(.Item("fldMarkazFirst")) & "','" & SqlText(.Item("fldMarkazSecond")) & "')"
+                    sqlApSanavat.SelectCommand.CommandText = strSql
+                    sqlApSanavat.SelectCommand.ExecuteNonQuery()
+                End With
+            Next
+        End Using
     End Sub
 
     ''' <summary>
@@ -224,43 +231,45 @@ Public Class Class1
         Dim NumLastYear As Long
         '///////////////////////////////////////////////////
         ConSanavat.ConnectionString = gstrConnectionBastan1 & "Sanavat" & gstrConnectionBastan2
-        ConSanavat.Open()
-        ' CLng throws if strLastYear is not numeric, so nothing is copied; the number also names
-        ' the source database, "Mali" followed by the year.
-        NumLastYear = CLng(strLastYear)
-        strConnection = gstrConnectionBastan1 & "Mali" & NumLastYear & gstrConnectionBastan2
-        If ConLO.State = ConnectionState.Open Then ConLO.Close()
-        ConLO.ConnectionString = strConnection
-        ConLO.Open()
-        ComLO.Connection = ConLO
-        ApLO.SelectCommand = ComLO
-        ' The voucher numbers are spliced in unquoted, so they compare as numbers against
-        ' fldSanad.
-        ApLO.SelectCommand.CommandText = "Select * from tblSodooreSanad" & " Where fldSanad<>" & ShomareEftetahieEftetahie(NumLastYear, "fldShomareEftetahie") & " And fldSanad<>" & ShomareEftetahieEftetahie(NumLastYear, "fldShomareEkhtetamie")
-        ApLO.SelectCommand.ExecuteNonQuery()
-        dtLO.Clear()
-        ApLO.Fill(dtLO)
-        '**************************************************************************
-        Dim NumberRows As Long
-        For NumberRows = 0 To dtLO.Rows.Count - 1
-            ComSanavat.Connection = ConSanavat
-            ApSanavat.SelectCommand = ComSanavat
-            With dtLO.Rows(NumberRows)
-                ' Every value, numeric ones included, is sent as a quoted literal and left to SQL
-                ' Server's implicit conversion to the column type.
-                ApSanavat.SelectCommand.CommandText = "Insert into tblSodooreSanad" &
-        " ( fldSanad, fldDay," &
-        "fldMonth, fldYear, fldCodeKol, fldCodeMoin, fldCodeTafzili, fldCodeMarkaz1 ," &
-        " fldCodeMarkaz2, fldBedehkar, fldBestankar, fldRadif, fldCodeSharh, fldDate, " &
-        "fldSharh, fldMoinKamel, fldCodeNoeTafzili, fldGhateiMovaghat, fldGhateiDaem, fldSanadGhadim)" &
-        " Values (" &
-        "'" & SqlText(.Item("fldSanad")) & "', " & "'" & SqlText(.Item("fldDay")) & "','" & SqlText(.Item("fldMonth")) & "','" & SqlText(.Item("fldYear")) & "'," & "'" & SqlText(.Item("fldCodeKol")) & "','" & SqlText(.Item("fldCodeMoin")) & "','" & SqlText(.Item("fldCodeTafzili")) & "'" & ",'" & SqlText(.Item("fldCodeMarkaz1")) & "','" & SqlText(.Item("fldCodeMarkaz2")) & "','" & SqlText(.Item("fldBedehkar")) &
-        "'," & "'" & SqlText(.Item("fldBestankar")) & "','" & SqlText(.Item("fldRadif")) & "','" & SqlText(.Item("fldCodeSharh")) &
-        "'," & "'" & SqlText(.Item("fldDate")) & "','" & SqlText(.Item("fldSharh")) & "','" & SqlText(.Item("fldMoinKamel")) &
-        "'," & "'" & SqlText(.Item("fldCodeNoeTafzili")) & "','" & SqlText(.Item("fldGhateiMovaghat")) & "','" & SqlText(.Item("fldGhateiDaem")) & "'," & "'" & SqlText(.Item("fldSanadGhadim")) & "')"
-                ApSanavat.SelectCommand.ExecuteNonQuery()
-            End With
-        Next
+        Using ConSanavat
+            ConSanavat.Open()
+            ' CLng throws if strLastYear is not numeric, so nothing is copied; the number also names
+            ' the source database, "Mali" followed by the year.
+            NumLastYear = CLng(strLastYear)
+            strConnection = gstrConnectionBastan1 & "Mali" & NumLastYear & gstrConnectionBastan2
+            If ConLO.State = ConnectionState.Open Then ConLO.Close()
+            ConLO.ConnectionString = strConnection
+            ConLO.Open()
+            ComLO.Connection = ConLO
+            ApLO.SelectCommand = ComLO
+            ' The voucher numbers are spliced in unquoted, so they compare as numbers against
+            ' fldSanad.
+            ApLO.SelectCommand.CommandText = "Select * from tblSodooreSanad" & " Where fldSanad<>" & ShomareEftetahieEftetahie(NumLastYear, "fldShomareEftetahie") & " And fldSanad<>" & ShomareEftetahieEftetahie(NumLastYear, "fldShomareEkhtetamie")
+            dtLO.Clear()
+            ApLO.Fill(dtLO)
+            ConLO.Close()
+            '**************************************************************************
+            Dim NumberRows As Long
+            For NumberRows = 0 To dtLO.Rows.Count - 1
+                ComSanavat.Connection = ConSanavat
+                ApSanavat.SelectCommand = ComSanavat
+                With dtLO.Rows(NumberRows)
+                    ' Every value, numeric ones included, is sent as a quoted literal and left to SQL
+                    ' Server's implicit conversion to the column type.
+                    ApSanavat.SelectCommand.CommandText = "Insert into tblSodooreSanad" &
+            " ( fldSanad, fldDay," &
+            "fldMonth, fldYear, fldCodeKol, fldCodeMoin, fldCodeTafzili, fldCodeMarkaz1 ," &
+            " fldCodeMarkaz2, fldBedehkar, fldBestankar, fldRadif, fldCodeSharh, fldDate, " &
+            "fldSharh, fldMoinKamel, fldCodeNoeTafzili, fldGhateiMovaghat, fldGhateiDaem, fldSanadGhadim)" &
+            " Values (" &
+            "'" & SqlText(.Item("fldSanad")) & "', " & "'" & SqlText(.Item("fldDay")) & "','" & SqlText(.Item("fldMonth")) & "','" & SqlText(.Item("fldYear")) & "'," & "'" & SqlText(.Item("fldCodeKol")) & "','" & SqlText(.Item("fldCodeMoin")) & "','" & SqlText(.Item("fldCodeTafzili")) & "'" & ",'" & SqlText(.Item("fldCodeMarkaz1")) & "','" & SqlText(.Item("fldCodeMarkaz2")) & "','" & SqlText(.Item("fldBedehkar")) &
+            "'," & "'" & SqlText(.Item("fldBestankar")) & "','" & SqlText(.Item("fldRadif")) & "','" & SqlText(.Item("fldCodeSharh")) &
+            "'," & "'" & SqlText(.Item("fldDate")) & "','" & SqlText(.Item("fldSharh")) & "','" & SqlText(.Item("fldMoinKamel")) &
+            "'," & "'" & SqlText(.Item("fldCodeNoeTafzili")) & "','" & SqlText(.Item("fldGhateiMovaghat")) & "','" & SqlText(.Item("fldGhateiDaem")) & "'," & "'" & SqlText(.Item("fldSanadGhadim")) & "')"
+                    ApSanavat.SelectCommand.ExecuteNonQuery()
+                End With
+            Next
+        End Using
     End Sub
 
     ''' <summary>
@@ -279,8 +288,8 @@ Public Class Class1
         ComBastan.Connection = Con1
         ApBastan.SelectCommand = ComBastan
         ApBastan.SelectCommand.CommandText = "Select * from tblControlPanel"
-        ApBastan.SelectCommand.ExecuteNonQuery()
         ApBastan.Fill(dtBastan)
+        Con1.Close()
         With dtBastan.Rows(0)
             ShomareEftetahieEftetahie = .Item(strNameField)
         End With
@@ -309,6 +318,7 @@ Public Class Class1
         MdtAp.SelectCommand = Com
         MdtAp.SelectCommand.CommandText = strSql
         Num = MdtAp.SelectCommand.ExecuteNonQuery()
+        Con1.Close()
     End Function
 
     ''' <summary>
@@ -333,7 +343,6 @@ Public Class Class1
 
         Connect()
         MdtAp.SelectCommand.CommandText = strSql
-        MdtAp.SelectCommand.ExecuteNonQuery()
         MdtAp.Fill(DTTb)
         ' Closing after the fill is required because Connect reuses this single connection on the
         ' next call.

@@ -26,9 +26,11 @@ Public Class Class4
             Call Connect(strConnection)
         End If
         MdtAp.SelectCommand.CommandText = strSql
-        MdtAp.SelectCommand.ExecuteNonQuery()
-        MdtAp.Fill(mDt12)
-        mCon.Close()
+        Try
+            MdtAp.Fill(mDt12)
+        Finally
+            mCon.Close()
+        End Try
         Return (mDt12)
     End Function
 
@@ -42,8 +44,11 @@ Public Class Class4
         aCmd.Connection = mCon
         Ap12.SelectCommand = aCmd
         Ap12.SelectCommand.CommandText = strSql
-        Ap12.SelectCommand.ExecuteNonQuery()
-        mCon.Close()
+        Try
+            Ap12.SelectCommand.ExecuteNonQuery()
+        Finally
+            mCon.Close()
+        End Try
     End Sub
 
 
@@ -56,8 +61,12 @@ Public Class Class4
         Ap12.SelectCommand.CommandText = query
         ' ExecuteScalar gives the first column of the first row, or Nothing when the query returns
         ' no rows.
-        Dim sName As Object = Ap12.SelectCommand.ExecuteScalar()
-        mCon.Close()
+        Dim sName As Object
+        Try
+            sName = Ap12.SelectCommand.ExecuteScalar()
+        Finally
+            mCon.Close()
+        End Try
         Return sName
     End Function
 
@@ -76,8 +85,10 @@ Public Class Class4
         Return dataSet.Tables(0)
     End Function
 
+    ' One generator serves every call: generators made within one clock tick give the same values.
+    Private Shared generator As System.Random = New System.Random()
+
     Public Function GetRandom(ByVal min As Integer, ByVal max As Integer) As Integer
-        Dim generator As System.Random = New System.Random()
         ' The result lies in [min, max), so max is never returned. A min greater than max throws
         ' ArgumentOutOfRangeException.
         Return generator.Next(min, max)

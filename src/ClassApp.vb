@@ -30,11 +30,13 @@ Public Class ConnectServer
         Dim Dt As New DataTable
         Connect()
         MdtAp.SelectCommand.CommandText = strSql
-        MdtAp.SelectCommand.ExecuteNonQuery()
-        ' Fill leaves a connection open when it was already open, so it is closed on the next
-        ' line.
-        MdtAp.Fill(Dt)
-        mCon.Close()
+        ' Fill leaves a connection open when it was already open, so it is closed after it, on
+        ' success or failure.
+        Try
+            MdtAp.Fill(Dt)
+        Finally
+            mCon.Close()
+        End Try
         Return Dt
     End Function
 
@@ -48,8 +50,11 @@ Public Class ConnectServer
         cmd.Connection = mCon
         Ap.SelectCommand = cmd
         Ap.SelectCommand.CommandText = strSql
-        Ap.SelectCommand.ExecuteNonQuery()
-        mCon.Close()
+        Try
+            Ap.SelectCommand.ExecuteNonQuery()
+        Finally
+            mCon.Close()
+        End Try
     End Sub
 
     Public Function SendTable(Dt As DataTable, ByVal NameStored As String) As DataTable
@@ -60,8 +65,11 @@ Public Class ConnectServer
         ' The named procedure must declare a table-valued parameter called @tblCustomers whose
         ' columns match those of Dt.
         cmd.Parameters.AddWithValue("@tblCustomers", Dt)
-        cmd.ExecuteNonQuery()
-        mCon.Close()
+        Try
+            cmd.ExecuteNonQuery()
+        Finally
+            mCon.Close()
+        End Try
     End Function
 End Class
 
@@ -144,6 +152,7 @@ Public Class SqlHelper
         ' exception.
         Cnn.Open()
         If Cnn.State = ConnectionState.Open Then
+            Cnn.Close()
             Return True
         Else
             If IsNothing(Cnn) Then
@@ -167,6 +176,7 @@ Public Class SqlHelper
         Dim Cnn As New SqlClient.SqlConnection(ConnectionString)
         Cnn.Open()
         If Cnn.State = ConnectionState.Open Then
+            Cnn.Close()
             Return True
         Else
             If IsNothing(Cnn) Then
@@ -192,11 +202,11 @@ Public Class SqlHelper
     ''' </summary>
     Public Property IsConnection() As Boolean
         Get
-            ' When Cn is not Closed, this getter returns the default False.
+            ' A closed Cn is opened first, so True means it is open now.
             If (Cn.State = System.Data.ConnectionState.Closed) Then
                 Cn.Open()
-                Return True
             End If
+            Return Cn.State = System.Data.ConnectionState.Open
         End Get
         Set(ByVal value As Boolean)
 

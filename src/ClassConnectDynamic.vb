@@ -26,9 +26,11 @@ Public Class ClassConnectDynamic
         Connect(strConnection)
 
         MdtAp.SelectCommand.CommandText = strSql
-        MdtAp.SelectCommand.ExecuteNonQuery()
-        MdtAp.Fill(mDt)
-        mCon.Close()
+        Try
+            MdtAp.Fill(mDt)
+        Finally
+            mCon.Close()
+        End Try
         Return mDt
     End Function
     Public Sub gAp(ByVal strSql, ByVal strConnection)
@@ -38,7 +40,10 @@ Public Class ClassConnectDynamic
         mCmd.Connection = mCon
         mAp.SelectCommand = mCmd
         mAp.SelectCommand.CommandText = strSql
-        mAp.SelectCommand.ExecuteNonQuery()
-        mCon.Close()
+        Try
+            mAp.SelectCommand.ExecuteNonQuery()
+        Finally
+            mCon.Close()
+        End Try
     End Sub
 End Class

@@ -5,6 +5,7 @@ Public Class Class_moadian
     Dim MdtAp As New SqlDataAdapter()
     Dim mCon As New SqlConnection
     Public gstrNameKarbar As String
+    Private Shared Generator As System.Random = New System.Random()
 
     Private Sub Connect(ByVal strConnection)
         Dim MCmd As New SqlCommand
@@ -25,9 +26,11 @@ Public Class Class_moadian
         ' it with the string passed in.
         If mCon.State <> ConnectionState.Open Then Connect(strConnection)
         MdtAp.SelectCommand.CommandText = strSql
-        MdtAp.SelectCommand.ExecuteNonQuery()
-        MdtAp.Fill(dt77)
-        mCon.Close()
+        Try
+            MdtAp.Fill(dt77)
+        Finally
+            mCon.Close()
+        End Try
         Return dt77
     End Function
 
@@ -40,9 +43,11 @@ Public Class Class_moadian
         MCmd2.Connection = mCon
         MPAp.SelectCommand = MCmd2
         MPAp.SelectCommand.CommandText = strSql
-        MPAp.SelectCommand.ExecuteNonQuery()
-
-        mCon.Close()
+        Try
+            MPAp.SelectCommand.ExecuteNonQuery()
+        Finally
+            mCon.Close()
+        End Try
     End Sub
 
     ''' <summary>
@@ -57,9 +62,12 @@ Public Class Class_moadian
         MCmd2.Connection = mCon
         MPAp.SelectCommand = MCmd2
         MPAp.SelectCommand.CommandText = query
-        Dim objresult = MPAp.SelectCommand.ExecuteScalar()
-
-        mCon.Close()
+        Dim objresult
+        Try
+            objresult = MPAp.SelectCommand.ExecuteScalar()
+        Finally
+            mCon.Close()
+        End Try
         Return objresult
     End Function
 
@@ -87,11 +95,10 @@ Public Class Class_moadian
     End Function
 
     ''' <summary>
-    ''' min is inclusive and max exclusive; min greater than max throws. A new clock-seeded Random
-    ''' per call can repeat values in quick succession.
+    ''' min is inclusive and max exclusive; min greater than max throws. Every call draws from one
+    ''' shared generator, so calls in quick succession do not repeat each other.
     ''' </summary>
     Function GetRandom(ByVal min As Integer, ByVal max As Integer) As Integer
-        Dim Generator As System.Random = New System.Random()
         Return Generator.Next(min, max)
     End Function
 End Class

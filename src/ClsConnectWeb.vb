@@ -24,10 +24,12 @@ Public Class ClsConnectWeb
         Dim mDt12 As New DataTable
         Call Connect()
         MdtAp.SelectCommand.CommandText = strSql
-        MdtAp.SelectCommand.ExecuteNonQuery()
-        MdtAp.Fill(mDt12)
         ' Closed after every call, so each call opens a new session.
-        mCon.Close()
+        Try
+            MdtAp.Fill(mDt12)
+        Finally
+            mCon.Close()
+        End Try
         Return (mDt12)
     End Function
     ''' <summary>
@@ -40,8 +42,11 @@ Public Class ClsConnectWeb
         aCmd.Connection = mCon
         Ap12.SelectCommand = aCmd
         Ap12.SelectCommand.CommandText = strSql
-        Ap12.SelectCommand.ExecuteNonQuery()
-        mCon.Close()
+        Try
+            Ap12.SelectCommand.ExecuteNonQuery()
+        Finally
+            mCon.Close()
+        End Try
 
     End Sub
 End Class

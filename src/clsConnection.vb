@@ -36,10 +36,12 @@ Public Class clsConnection
         Connect()
         '===================
         Me.MdtAp.SelectCommand.CommandText = strSql
-        Me.MdtAp.SelectCommand.ExecuteNonQuery()
-        Me.MdtAp.Fill(DtTb)
-        ' Fill leaves an already open connection open, so it is closed here.
-        mCon.Close()
+        ' Fill leaves an already open connection open, so it is closed here, on success or failure.
+        Try
+            Me.MdtAp.Fill(DtTb)
+        Finally
+            mCon.Close()
+        End Try
 
         GDtTB = DtTb
 
@@ -57,8 +59,11 @@ Public Class clsConnection
         CmdF.Connection = mCon
         Mda.SelectCommand = CmdF
         Mda.SelectCommand.CommandText = strSql
-        Mda.SelectCommand.ExecuteNonQuery()
-        mCon.Close()
+        Try
+            Mda.SelectCommand.ExecuteNonQuery()
+        Finally
+            mCon.Close()
+        End Try
 
     End Sub
 

@@ -21,9 +21,11 @@ Public Class clsConnectionDynamic
         Dim mDt12 As New DataTable
         Call Connect(strConnection)
         MdtAp.SelectCommand.CommandText = strSql
-        MdtAp.SelectCommand.ExecuteNonQuery()
-        MdtAp.Fill(mDt12)
-        mCon.Close()
+        Try
+            MdtAp.Fill(mDt12)
+        Finally
+            mCon.Close()
+        End Try
         Return (mDt12)
     End Function
     ''' <summary>
@@ -36,7 +38,10 @@ Public Class clsConnectionDynamic
         aCmd.Connection = mCon
         Ap12.SelectCommand = aCmd
         Ap12.SelectCommand.CommandText = strSql
-        Ap12.SelectCommand.ExecuteNonQuery()
-        mCon.Close()
+        Try
+            Ap12.SelectCommand.ExecuteNonQuery()
+        Finally
+            mCon.Close()
+        End Try
     End Sub
 End Class

@@ -41,22 +41,22 @@ Public Class clsWeb
             Connect()
             '===================
             Me.MdtAp.SelectCommand.CommandText = strSql
-            Me.MdtAp.SelectCommand.ExecuteNonQuery()
             Me.MdtAp.Fill(DtTb)
-            ' Fill leaves an already open connection open, so it is closed here.
-            mCon.Close()
             GDtTB = DtTb
             Exit Function
         Catch ex As Exception
             FarsiMessegeBox.Show("خطا در اتصال به سرور", "نرم افزار حسابداری پارسیک", FMessegeBoxButtons.OK, FMessegeBoxIcons.Error)
             Exit Function
+        Finally
+            ' Fill leaves an already open connection open, so it is closed here, on success or failure.
+            mCon.Close()
         End Try
 
 
     End Function
 
     ''' <summary>
-    ''' This has no Try, so errors from the command reach the caller.
+    ''' This catches nothing, so errors from the command reach the caller.
     ''' </summary>
     Sub gAp(ByVal strSql)
 
@@ -67,8 +67,11 @@ Public Class clsWeb
         CmdF.Connection = mCon
         Mda.SelectCommand = CmdF
         Mda.SelectCommand.CommandText = strSql
-        Mda.SelectCommand.ExecuteNonQuery()
-        mCon.Close()
+        Try
+            Mda.SelectCommand.ExecuteNonQuery()
+        Finally
+            mCon.Close()
+        End Try
 
     End Sub
 

@@ -41,7 +41,8 @@ Module moNewTypeToConnectForDBF
             ' 32-bit process.
             Dim AdressDBF As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & Adress & ";Extended Properties=dBase IV"
             ' A new connection replaces the shared one on every call, so its state is always
-            ' Closed at the check below.
+            ' Closed at the check below. The one it replaces is closed first.
+            dBaseConnection?.Close()
             dBaseConnection = New OleDbConnection(AdressDBF)
             If dBaseConnection.State = ConnectionState.Closed Then dBaseConnection.Open()
         Catch ex As Exception

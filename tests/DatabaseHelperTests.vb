@@ -51,6 +51,52 @@ Public Class DatabaseHelperTests
         Assert.False(helper.IsOpen)
         Assert.True(helper.IsConnection)
         Assert.True(helper.IsOpen)
+        Assert.True(helper.IsConnection)
+        ' TryToConnect hands its connection back: a pool with room for one connects again and again.
+        Dim poolOfOne = main & ";Max Pool Size=1;Connect Timeout=2"
+        Dim pooled As New SqlHelper(poolOfOne)
+        Assert.True(pooled.TryToConnect() AndAlso pooled.TryToConnect() AndAlso pooled.TryToConnect(poolOfOne))
+    End Sub
+
+    <Fact>
+    Public Sub EveryHelperRunsItsQueryOnce()
+        Dim main = Program.GstrConnection
+        ' Each batch adds a row and counts the rows of its code, so a batch run twice counts 2.
+        Dim batch = Function(code As String) "INSERT INTO tblMarkaz2 (fldCode, fldSharh) VALUES ('" & code & "', ''); SELECT COUNT(*) FROM tblMarkaz2 WHERE fldCode = '" & code & "'"
+        Dim counts = {New Class1().GDtTB(batch("R1")), New Class1().gdtTbBastan("Mali1403", batch("R2")), New clsConnection().GDtTB(batch("R3")),
+                      New ConnectServer().GDtTB(batch("R4")), New Class4().GDtTB(batch("R5"), main), New Class_moadian().GDtTB(batch("R6"), main),
+                      New ClassConnectDynamic().GDtTB(batch("R7"), main), New clsConnectionDynamic().GDtTB(batch("R8"), main),
+                      New ClsConnectWeb().GDtTB(batch("R9")), New clsWeb().GDtTB(batch("R10"))}
+        Assert.All(counts, Sub(table) Assert.Equal(1L, CLng(table.Rows(0)(0))))
+    End Sub
+
+    <Fact>
+    Public Sub AFailedQueryLeavesEachHelperReadyForTheNext()
+        Dim main = Program.GstrConnection
+        Const bad = "SELECT * FROM noSuchTable"
+        Dim failThenRead = Sub(failGDtTB As Action, failgAp As Action, read As Func(Of Object))
+                               Assert.Throws(Of SqlException)(failGDtTB)
+                               Assert.Throws(Of SqlException)(failgAp)
+                               Assert.Equal(1L, CLng(read()))
+                           End Sub
+        Dim connection As New clsConnection, server As New ConnectServer, web As New ClsConnectWeb
+        Dim dynamic As New ClassConnectDynamic, dynamic2 As New clsConnectionDynamic, class4 As New Class4, moadian As New Class_moadian
+        failThenRead(Sub() connection.GDtTB(bad), Sub() connection.gAp(bad), Function() connection.GDtTB("SELECT 1").Rows(0)(0))
+        failThenRead(Sub() server.GDtTB(bad), Sub() server.gAp(bad), Function() server.GDtTB("SELECT 1").Rows(0)(0))
+        failThenRead(Sub() web.GDtTB(bad), Sub() web.gAp(bad), Function() web.GDtTB("SELECT 1").Rows(0)(0))
+        failThenRead(Sub() dynamic.GDtTB(bad, main), Sub() dynamic.gAp(bad, main), Function() dynamic.GDtTB("SELECT 1", main).Rows(0)(0))
+        failThenRead(Sub() dynamic2.GDtTB(bad, main), Sub() dynamic2.gAp(bad, main), Function() dynamic2.GDtTB("SELECT 1", main).Rows(0)(0))
+        ' These two reuse a connection that is still open, whatever connection string comes next.
+        failThenRead(Sub() class4.GDtTB(bad, main), Sub() class4.gAp(bad, main), Function() class4.SingleSelect("SELECT 1", main))
+        failThenRead(Sub() moadian.GDtTB(bad, main), Sub() moadian.gAp(bad, main), Function() moadian.SingleSelect("SELECT 1", main))
+        ' clsWeb shows its errors; its gAp then runs on a fresh connection, with no second box.
+        Dim clsweb As New clsWeb
+        Using box As New BoxAnswer(DialogResult.OK)
+            Assert.Null(clsweb.GDtTB(bad))
+            Assert.Throws(Of SqlException)(Sub() clsweb.gAp(bad))
+            Assert.Equal(1L, CLng(clsweb.GDtTB("SELECT 1").Rows(0)(0)))
+            Assert.Single(box.Texts)
+        End Using
     End Sub
 
     <Fact>
