@@ -17,6 +17,8 @@ CREATE TABLE tblForoosh (
     fldCodeTafsili nvarchar(20),
     fldMablaghKolFactor decimal(18,0),
     fldArzeshAfzode decimal(18,0),
+    fldCodeVasete nvarchar(20),
+    fldCodeVasete2 nvarchar(20),
     fldShomareFactorServer bigint,
     fldShomareFactorClient bigint
 )
@@ -275,7 +277,7 @@ GO
 
 -- Writes an invoice with the next number: its header, its lines and, when the receipt has amounts,
 -- a receipt under the same document number with its cheques. @strResult is the invoice's number,
--- @strResult2 the receipt's number or 0.
+-- @strResult2 the receipt's number or 0. The receipt's account codes have no default: every call sends them.
 CREATE PROCEDURE InsertInfoForoosh
     @typeNetwork nvarchar(10) = NULL, @flagForoosh nvarchar(10) = NULL, @MultiFee bigint = NULL,
     @dtCheckDaryafti CheckDaryaftiType READONLY, @intHasRowCheckDaryafti int = 0, @lngMablaghKolCheckHa decimal(18,0) = 0,
@@ -286,8 +288,8 @@ CREATE PROCEDURE InsertInfoForoosh
     @fldCodeTafsili nvarchar(20) = NULL, @fldCodeSuperVizor nvarchar(20) = NULL, @lngMablaghPorsantSuperVizor float = 0,
     @fldCodeVasete nvarchar(20) = NULL, @fldCodeVasete2 nvarchar(20) = NULL, @lngMablaghPorsant decimal(18,0) = 0,
     @lngHazineHamlVaNaghl decimal(18,0) = 0, @lngArzeshAfzode decimal(18,0) = 0, @lngMablaghKolFactor decimal(18,0) = 0,
-    @lngCodeSandoghDaryaft nvarchar(10) = NULL, @lngCodeBankDaryaft nvarchar(10) = NULL, @lngCodeBankDaryaft2 nvarchar(10) = NULL,
-    @lngCodeBankDaryaft3 nvarchar(10) = NULL, @ShomarePeigiri nvarchar(50) = '', @ShomarePeigiri2 nvarchar(50) = '',
+    @lngCodeSandoghDaryaft nvarchar(10), @lngCodeBankDaryaft nvarchar(10), @lngCodeBankDaryaft2 nvarchar(10),
+    @lngCodeBankDaryaft3 nvarchar(10), @ShomarePeigiri nvarchar(50) = '', @ShomarePeigiri2 nvarchar(50) = '',
     @ShomarePeigiri3 nvarchar(50) = '', @strSharhNaghd nvarchar(200) = '', @strSharhBank nvarchar(200) = '',
     @strSharhBank2 nvarchar(200) = '', @strSharhBank3 nvarchar(200) = '', @strSharhCheck nvarchar(200) = '',
     @strSharhTakhfif nvarchar(200) = '', @strSharhKoli nvarchar(200) = '', @ShomarePishfactor bigint = 0,

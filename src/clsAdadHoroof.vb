@@ -214,8 +214,8 @@ Public Class clsAdadHoroof
         Dim mystr3 As String
 
         For I = LBound(StrArray) To UBound(StrArray)
-            ' The group index picks the scale word: 1 is thousand, 2 is million, 3 is billion. A
-            ' "000" group gets no scale word.
+            ' The group index picks the scale word: 1 is thousand, 2 is million, 3 is billion, 4 is
+            ' trillion, 5 is quadrillion, 6 is quintillion. A "000" group gets no scale word.
             Select Case I
                 Case 0
                     mystr3 = ""
@@ -225,6 +225,12 @@ Public Class clsAdadHoroof
                     If StrArray(I) <> "000" Then mystr3 = " میلیون "
                 Case 3
                     If StrArray(I) <> "000" Then mystr3 = " میلیارد "
+                Case 4
+                    If StrArray(I) <> "000" Then mystr3 = " تریلیون "
+                Case 5
+                    If StrArray(I) <> "000" Then mystr3 = " کوادریلیون "
+                Case 6
+                    If StrArray(I) <> "000" Then mystr3 = " کوینتیلیون "
             End Select
 
             mystr = readnumber(StrArray(I))

@@ -34,6 +34,7 @@ Public Class frmBaseForm
         If AskBeforeClose Then
             e.Cancel = Not (AppUtility.FMessage("آیا این پنجره بسته شود ؟", "خروج", FMessegeBoxIcons.Question, 3) = Windows.Forms.DialogResult.Yes)
         End If
+        MyBase.OnFormClosing(e)
     End Sub
 
 End Class

@@ -121,12 +121,13 @@ Public Class frmRobotClientServer
         ' Only branch invoices whose fldShomareFactorServer is still null are picked. That column
         ' is set after a successful insert into the main database, so a rerun skips invoices
         ' already transferred and retries any left unlinked.
-        GtblForooshe = XX.GDtTB("SELECT ID, fldShomareFactorForoosh, fldShomareSanad, fldDate, fldSharhFactor, fldShomareFactorServer, fldShomareFactorClient FROM tblForoosh Where fldShomareFactorServer Is NUll", shtr)
+        GtblForooshe = XX.GDtTB("SELECT ID, fldShomareFactorForoosh, fldShomareSanad, fldDate, fldSharhFactor, fldCodeVasete, fldCodeVasete2, fldShomareFactorServer, fldShomareFactorClient FROM tblForoosh Where fldShomareFactorServer Is NUll", shtr)
 
         rowSanadServer = GtblForooshe.Rows.Count
         For rowSanad = 0 To rowSanadServer - 1
-            ' An invoice without a receipt takes no amounts or cheques from the invoice before it.
+            ' An invoice without a receipt takes no amounts, cheques or accounts from the invoice before it.
             lngMablaghNaghdDaryaft = 0 : lngMablaghBankDaryaft = 0 : lngMablaghBankDaryaft2 = 0 : lngMablaghBankDaryaft3 = 0 : lngMablaghTakhfifDaryaft = 0 : lngMablaghCheckHa = 0 : HasShomareCheck = 0
+            strMoinSandogh = "" : strMoinBank = "" : strMoinBank2 = "" : strMoinBank3 = "" : strSharheBank = "" : strSharheBank2 = "" : strSharheBank3 = ""
 
             ' Underscores are removed before parsing. If the text still isn't a whole number,
             ' TryParse sets the date to 0 and 0 is what is sent.
@@ -217,7 +218,11 @@ Public Class frmRobotClientServer
                 CmdStore.Parameters("@NoeKhata").Direction = ParameterDirection.Output
 
                 CmdStore.CommandText = "ShowDaryaftInfoChandBank"
-                CmdStore.ExecuteNonQuery()
+                Try
+                    CmdStore.ExecuteNonQuery()
+                Finally
+                    Con.Close()
+                End Try
                 ' Each output is turned into text and then converted implicitly to the target
                 ' variable's type. A NULL amount or date comes back as "" and throws when assigned
                 ' to a Decimal or Long.
@@ -242,7 +247,6 @@ Public Class frmRobotClientServer
                 strSharheTakhfif = Convert.ToString(CmdStore.Parameters("@STakhfif").Value.ToString)
                 strCodeVasete = Convert.ToString(CmdStore.Parameters("@CodeVasete").Value.ToString)
                 strNoeKhata = Convert.ToString(CmdStore.Parameters("@NoeKhata").Value.ToString)
-                Con.Close()
 
             End If
 
@@ -307,18 +311,18 @@ Public Class frmRobotClientServer
 
             Dim sw = GtblForooshe.Rows.Count
 
-            Dim GtblMoshtariFoo As String
+            Dim GtblMoshtariFoo As String = Nothing
 
             Try
-                GtblMoshtariFoo = GtblForooshe.Rows(0).Item("fldCodeVasete")
+                GtblMoshtariFoo = GtblForooshe.Rows(rowSanad).Item("fldCodeVasete")
             Catch ex As Exception
 
             End Try
 
-            Dim VasetF2 As String
+            Dim VasetF2 As String = Nothing
 
             Try
-                VasetF2 = GtblForooshe.Rows(0).Item("fldCodeVasete2")
+                VasetF2 = GtblForooshe.Rows(rowSanad).Item("fldCodeVasete2")
             Catch ex As Exception
 
             End Try
@@ -346,7 +350,7 @@ Public Class frmRobotClientServer
             ' Each line is copied without its branch document and invoice numbers (0 is sent in
             ' both). The date is the invoice date, and the time is this machine's current time.
             For rw = 0 To rowcnt - 1
-                GtblRizeForoosh.Rows.Add(0, 0, GtblMoshtariFoo, VasetF2, tbl.Rows(rw).Item("fldCodeTafsili"), tbl.Rows(rw).Item("fldCodeUser"), tbl.Rows(rw).Item("fldRadif"), tbl.Rows(rw).Item("fldCodeAnbar"), tbl.Rows(rw).Item("fldCodeKala"), tbl.Rows(rw).Item("fldSharhKala"), tbl.Rows(rw).Item("fldTedadCarton"), tbl.Rows(rw).Item("fldTedadJoz"), tbl.Rows(rw).Item("fldFeeJoz"), tbl.Rows(rw).Item("fldFeeYekCarton"), tbl.Rows(rw).Item("fldFeeKol"), tbl.Rows(rw).Item("fldDarsadTakhfif"), tbl.Rows(rw).Item("fldMablaghTakhfif"), tbl.Rows(rw).Item("fldFeeVahed1BadAzTakhfif"), tbl.Rows(rw).Item("fldFeeVahed2BadAzTakhfif"), tbl.Rows(rw).Item("fldArzeshAfzode"), tbl.Rows(rw).Item("fldFeeKolBadAzTakhfif"), tbl.Rows(rw).Item("fldMablaghKhales"), "Foroosh", lngCheckDate, objDataInsert.TimeNow(), tbl.Rows(rw).Item("fldDateEngheza"), tbl.Rows(rw).Item("fldType"), tbl.Rows(rw).Item("fldGhymatMasrafkonande"), tbl.Rows(rw).Item("fldCodeMasterEshantion"))
+                GtblRizeForoosh.Rows.Add(0, 0, GtblMoshtariFoo, VasetF2, tbl.Rows(rw).Item("fldCodeTafsili"), tbl.Rows(rw).Item("fldCodeUser"), tbl.Rows(rw).Item("fldRadif"), tbl.Rows(rw).Item("fldCodeAnbar"), tbl.Rows(rw).Item("fldCodeKala"), tbl.Rows(rw).Item("fldSharhKala"), tbl.Rows(rw).Item("fldTedadCarton"), tbl.Rows(rw).Item("fldTedadJoz"), tbl.Rows(rw).Item("fldFeeJoz"), tbl.Rows(rw).Item("fldFeeYekCarton"), tbl.Rows(rw).Item("fldFeeKol"), tbl.Rows(rw).Item("fldDarsadTakhfif"), tbl.Rows(rw).Item("fldMablaghTakhfif"), tbl.Rows(rw).Item("fldFeeVahed1BadAzTakhfif"), tbl.Rows(rw).Item("fldFeeVahed2BadAzTakhfif"), tbl.Rows(rw).Item("fldArzeshAfzode"), tbl.Rows(rw).Item("fldFeeKolBadAzTakhfif"), tbl.Rows(rw).Item("fldMablaghKhales"), "Foroosh", lngCheckDate, objDataInsert.TimeNow(), tbl.Rows(rw).Item("fldDateEngheza"), tbl.Rows(rw).Item("fldEshantion"), tbl.Rows(rw).Item("fldGhymatMasrafkonande"), tbl.Rows(rw).Item("fldCodeMasterEshantion"))
             Next
 
 
@@ -404,9 +408,6 @@ Public Class frmRobotClientServer
 
             End Try
 
-            Con.Open()
-
-
             CmdStore.Parameters.AddWithValue("@typeNetwork", "yes")
             CmdStore.Parameters.AddWithValue("@flagForoosh", "insert")
             CmdStore.Parameters.AddWithValue("@MultiFee", FactorPurchaseIndexDetail)
@@ -460,8 +461,12 @@ Public Class frmRobotClientServer
             CmdStore.Parameters("@strResult2").Direction = ParameterDirection.Output
             CmdStore.Parameters.AddWithValue("@flagInsert", "no")
             CmdStore.CommandText = "InsertInfoForoosh"
-            CmdStore.ExecuteNonQuery()
-            Con.Close()
+            Con.Open()
+            Try
+                CmdStore.ExecuteNonQuery()
+            Finally
+                Con.Close()
+            End Try
             ' @strResult holds either the new invoice number in the main database or "error". Only
             ' those two cases are handled below.
             Dim ShomareSanadFac = Convert.ToString(CmdStore.Parameters("@strResult").Value.ToString)

@@ -1,5 +1,6 @@
 Public Class frmsmsBankExcept
     Private Sub coldelete_Click(sender As Object, e As EventArgs) Handles coldelete.Click
+        If dg.CurrentRow Is Nothing OrElse Not IsNumeric(dg.CurrentRow.Cells("id").Value) Then Exit Sub
         Dim cls As New Class1
         cls.gAp(String.Format("delete from smsBankExcept where id={0}",
                               dg.CurrentRow.Cells("id").Value))
@@ -10,7 +11,7 @@ Public Class frmsmsBankExcept
     Private Sub dg_CellValueChanged(sender As Object, e As DataGridViewCellEventArgs) Handles dg.CellValueChanged
         If (e.RowIndex >= 0 AndAlso e.ColumnIndex >= 0) Then
             Dim newValue = If(dg.Rows(e.RowIndex).Cells(e.ColumnIndex).Value IsNot Nothing, dg.Rows(e.RowIndex).Cells(e.ColumnIndex).Value.ToString(), "")
-            If IsNumeric(newValue) Then
+            If IsNumeric(newValue) OrElse IsNumeric(dg.Rows(e.RowIndex).Cells("id").Value) Then
                 If IsNumeric(dg.Rows(e.RowIndex).Cells("id").Value) Then
                     UpdateChanged(dg.Rows(e.RowIndex).Cells("id").Value, newValue)
                 Else

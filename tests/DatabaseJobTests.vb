@@ -23,6 +23,8 @@ Public Class DatabaseJobTests
             ' An edit of an existing row updates it rather than adding another.
             Type(form.dg, 0, "colShomareHesab", "3003")
             Assert.Equal({"3003", "2002"}, db.GDtTB("SELECT fldShomareHesab FROM smsBankExcept ORDER BY id").Rows.Cast(Of DataRow)().Select(Function(r) r(0)))
+            Type(form.dg, 1, "colShomareHesab", "IR-2002")
+            Assert.Equal({"3003", "IR-2002"}, db.GDtTB("SELECT fldShomareHesab FROM smsBankExcept ORDER BY id").Rows.Cast(Of DataRow)().Select(Function(r) r(0)))
             form.dg.CurrentCell = form.dg.Rows(1).Cells("coldelete")
             Raise(form.dg, "OnCellClick", New DataGridViewCellEventArgs(form.coldelete.Index, 1))
             Assert.Equal({"3003"}, db.GDtTB("SELECT fldShomareHesab FROM smsBankExcept").Rows.Cast(Of DataRow)().Select(Function(r) r(0)))
@@ -83,12 +85,15 @@ Public Class DatabaseJobTests
     Public Sub OfflineTransferCopiesEachBranchInvoiceOnceAndLinksBothNumbers()
         Dim branch = Program.gstrConnectionBastan1 & "Shobe1" & Program.gstrConnectionBastan2
         Dim shobe As New Class4
-        ' Invoice 7 has two lines and a receipt with two cheques; invoice 8, after it, has no receipt.
-        shobe.gAp("INSERT INTO tblForoosh (fldShomareFactorForoosh, fldShomareSanad, fldDate, fldSharhFactor) VALUES (7, 70, 14030512, '')", branch)
-        shobe.gAp("INSERT INTO tblForoosh (fldShomareFactorForoosh, fldShomareSanad, fldDate, fldSharhFactor) VALUES (8, 80, 14030513, '')", branch)
-        For Each line In {"70, 7, '2001', 1, 'K1', 400000, 36000", "70, 7, '2001', 2, 'K2', 600000, 54000", "80, 8, '2001', 1, 'K3', 100000, 9000"}
-            shobe.gAp("INSERT INTO tblRizeForoosh (fldShomareSanad, fldShomareFactor, fldCodeTafsili, fldRadif, fldCodeKala, fldFeeKolBadAzTakhfif, fldArzeshAfzode) VALUES (" & line & ")", branch)
+        ' Invoice 6, the first, has no receipt; invoice 7, through visitor V1, has two lines, one a gift, and a receipt with two
+        ' cheques; invoice 8, after it, has no receipt and no visitor.
+        For Each header In {"6, 60, 14030511, NULL, NULL", "7, 70, 14030512, 'V1', 'V2'", "8, 80, 14030513, NULL, NULL"}
+            shobe.gAp("INSERT INTO tblForoosh (fldShomareFactorForoosh, fldShomareSanad, fldDate, fldCodeVasete, fldCodeVasete2) VALUES (" & header & ")", branch)
         Next
+        For Each line In {"60, 6, '2001', 1, 'K0', 100000, 9000, NULL", "70, 7, '2001', 1, 'K1', 400000, 36000, '1'", "70, 7, '2001', 2, 'K2', 600000, 54000, NULL", "80, 8, '2001', 1, 'K3', 100000, 9000, NULL"}
+            shobe.gAp("INSERT INTO tblRizeForoosh (fldShomareSanad, fldShomareFactor, fldCodeTafsili, fldRadif, fldCodeKala, fldFeeKolBadAzTakhfif, fldArzeshAfzode, fldEshantion) VALUES (" & line & ")", branch)
+        Next
+        db.gAp("INSERT INTO tblVizitor (fldCodeVizitor, fldCodePoorsant, fldCodeSuperVizor, fldCodePoorsantSuperVizor) VALUES ('V1', 1, 'S1', 2)")
         shobe.gAp("INSERT INTO tblDaryaft (fldShomareDaryaft, fldShomareSanad, fldDate, fldNaghd, fldCodeMoinSandoogh, fldMablaghCheck) VALUES (3, 70, 14030512, 500000, '1101', 2500000)", branch)
         For Each cheque In {"'C-1', '1403/06/01'", "'C-2', '1403/07/01'"}
             shobe.gAp("INSERT INTO tblCheckeDaryafti (fldShomareDaryaft, fldShomareCheck, fldDateSarResid, fldMablagh) VALUES (3, " & cheque & ", '1,250,000')", branch)
@@ -118,13 +123,17 @@ Public Class DatabaseJobTests
         Dim invoice = db.GDtTB("SELECT * FROM tblForoosh WHERE fldShomareFactorClient = 7").Rows.Cast(Of DataRow)().Single()
         Assert.Equal({"14030512", "1000000", "90000", "2001"}, {invoice("fldDate"), invoice("fldMablaghKolFactor"), invoice("fldArzeshAfzode"), invoice("fldCodeTafsili")}.Select(Function(v) CStr(v)))
         Assert.Equal(invoice("fldShomareFactorForoosh"), shobe.SingleSelect("SELECT fldShomareFactorServer FROM tblForoosh WHERE fldShomareFactorForoosh = 7", branch))
-        Assert.Equal({"K1", "K2"}, db.GDtTB("SELECT fldCodeKala FROM tblRizeForoosh WHERE fldShomareFactor = " & invoice("fldShomareFactorForoosh") & " ORDER BY fldRadif").Rows.Cast(Of DataRow)().Select(Function(r) r(0)))
+        Dim lines = Function(factor As Object) db.GDtTB("SELECT fldCodeKala, fldCodeVasete, fldCodeVasete2, fldType, fldEshantion FROM tblRizeForoosh WHERE fldShomareFactor = " & factor & " ORDER BY fldRadif").
+                        Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
+        Assert.Equal({"K1|V1|V2|Foroosh|1", "K2|V1|V2|Foroosh|"}, lines(invoice("fldShomareFactorForoosh")))
         Dim receipt = db.GDtTB("SELECT * FROM tblDaryaft WHERE fldShomareSanad = " & invoice("fldShomareSanad")).Rows.Cast(Of DataRow)().Single()
         Assert.Equal({"500000", "1101", "2500000"}, {receipt("fldNaghd"), receipt("fldCodeMoinSandoogh"), receipt("fldMablaghCheck")}.Select(Function(v) CStr(v)))
         Assert.Equal({"C-1|14030601|1250000|2001", "C-2|14030701|1250000|2001"},
                      db.GDtTB("SELECT fldShomareCheck, fldDateSarResid, fldMablagh, fldCodeSahebeCheck FROM tblCheckeDaryafti WHERE fldShomareDaryaft = " & receipt("fldShomareDaryaft") & " ORDER BY fldShomareCheck").
                      Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)))
-        Dim second = db.GDtTB("SELECT fldShomareSanad FROM tblForoosh WHERE fldShomareFactorClient = 8").Rows(0)(0)
-        Assert.Empty(db.GDtTB("SELECT * FROM tblDaryaft WHERE fldShomareSanad = " & second).Rows)
+        Dim second = db.GDtTB("SELECT fldShomareSanad, fldShomareFactorForoosh FROM tblForoosh WHERE fldShomareFactorClient = 8").Rows(0)
+        Assert.Empty(db.GDtTB("SELECT * FROM tblDaryaft WHERE fldShomareSanad = " & second(0)).Rows)
+        Assert.Equal({"K3|0||Foroosh|"}, lines(second(1)))
+        Assert.Equal({"K0|0||Foroosh|"}, lines(db.GDtTB("SELECT fldShomareFactorForoosh FROM tblForoosh WHERE fldShomareFactorClient = 6").Rows(0)(0)))
     End Sub
 End Class

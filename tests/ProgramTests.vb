@@ -40,6 +40,8 @@ Public Class ProgramTests
     <Fact>
     Public Sub AWindowThatAsksStaysOpenOnNoAndClosesOnYes()
         Dim form As New frmBaseForm With {.AskBeforeClose = True}
+        Dim closing As New List(Of Boolean)
+        AddHandler form.FormClosing, Sub(sender, e) closing.Add(e.Cancel)
         form.Show()
         Using box As New BoxAnswer(DialogResult.No)
             form.Close()
@@ -50,6 +52,8 @@ Public Class ProgramTests
             form.Close()
         End Using
         Assert.True(form.IsDisposed)
+        ' Its own FormClosing handlers see each answer.
+        Assert.Equal({True, False}, closing)
     End Sub
 
     <Fact>
