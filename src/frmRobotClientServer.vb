@@ -127,7 +127,7 @@ Public Class frmRobotClientServer
         For rowSanad = 0 To rowSanadServer - 1
             ' An invoice without a receipt takes no amounts, cheques or accounts from the invoice before it.
             lngMablaghNaghdDaryaft = 0 : lngMablaghBankDaryaft = 0 : lngMablaghBankDaryaft2 = 0 : lngMablaghBankDaryaft3 = 0 : lngMablaghTakhfifDaryaft = 0 : lngMablaghCheckHa = 0 : HasShomareCheck = 0
-            strMoinSandogh = "" : strMoinBank = "" : strMoinBank2 = "" : strMoinBank3 = "" : strSharheBank = "" : strSharheBank2 = "" : strSharheBank3 = ""
+            strMoinSandogh = "" : strMoinBank = "" : strMoinBank2 = "" : strMoinBank3 = ""
 
             ' Underscores are removed before parsing. If the text still isn't a whole number,
             ' TryParse sets the date to 0 and 0 is what is sent.
