@@ -32,7 +32,7 @@ Public Class frmBaseForm
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
         If AskBeforeClose Then
-            e.Cancel = Not (AppUtility.FMessage("آیا این پنجره بسته شود ؟", "خروج", FMessegeBoxIcons.Question, 3) = Windows.Forms.DialogResult.Yes)
+            e.Cancel = Not (AppUtility.FMessage("آیا این پنجره بسته شود ؟", "خروج", FMessegeBoxIcons.Question, FMessegeBoxButtons.YesNoCancel) = Windows.Forms.DialogResult.Yes)
         End If
         MyBase.OnFormClosing(e)
     End Sub
