@@ -5,12 +5,12 @@ Public Class Form1
         CreateNewPanel(NavigationPane1, "فاکتور فروش", "cal", Nothing)
         CreateNewPanel(NavigationPane1, "دریافت", "note", Nothing)
     End Sub
-    Private Sub clickButton()
+    Private Sub OpenFactorForoosh()
         Dim frm As New frmFactorForoosh
         frm.Show()
 
     End Sub
-    Private Sub clickButton2()
+    Private Sub OpenDaryaft()
         Dim frm As New frmDaryaft
         frm.Show()
 
@@ -18,21 +18,19 @@ Public Class Form1
     ''' <summary>
     ''' Only the names "cal" and "note" get click handlers, and each click opens a new window.
     ''' </summary>
-    Private Function CreateNewPanel(ByVal navPane As NavigationPane, paneTitle As String, paneName As String, image_Renamed As Image) As ButtonItem
+    Private Function CreateNewPanel(ByVal navPane As NavigationPane, paneTitle As String, paneName As String, image As Image) As ButtonItem
 
-        Dim bi As ButtonItem
-        bi = Nothing
-        bi = New ButtonItem()
+        Dim bi As New ButtonItem()
 
         bi.ButtonStyle = eButtonStyle.ImageAndText
-        bi.Image = image_Renamed
+        bi.Image = image
         bi.Name = paneName
         bi.OptionGroup = "navBar"
         bi.Text = paneTitle
         If (paneName = "cal") Then
-            AddHandler bi.Click, AddressOf clickButton
+            AddHandler bi.Click, AddressOf OpenFactorForoosh
         ElseIf (paneName = "note") Then
-            AddHandler bi.Click, AddressOf clickButton2
+            AddHandler bi.Click, AddressOf OpenDaryaft
         End If
 
         navPane.Items.Add(bi)
