@@ -81,30 +81,28 @@ Public Class Class1
     End Sub
 
     ''' <summary>
-    ''' str_program is the OLE DB query run against the workbook at strAdress. On any error the
+    ''' strSql is the OLE DB query run against the workbook at strAdress. On any error the
     ''' message is shown and the table is returned as it stands, possibly empty, so callers get no
     ''' exception.
     ''' </summary>
-    Public Function bindExcell(ByVal strAdress As String, ByVal str_program As String) As DataTable
-        Dim strAdress_Renamed As String
-        strAdress_Renamed = strAdress
+    Public Function bindExcell(ByVal strAdress As String, ByVal strSql As String) As DataTable
         Dim pcn As OleDb.OleDbConnection
         Dim pdap1 As OleDb.OleDbDataAdapter
-        Dim dtbl_program As New DataTable
+        Dim dtbl As New DataTable
         Try
             pcn = New OleDb.OleDbConnection
             ' The Excel 8.0 extended property tells the ACE provider to treat the file as a
             ' workbook whose sheets act as tables.
-            pcn.ConnectionString = "provider=Microsoft.ACE.OLEDB.12.0;data source=" & strAdress_Renamed & ";extended properties=excel 8.0;"
-            pdap1 = New OleDb.OleDbDataAdapter(str_program, pcn)
+            pcn.ConnectionString = "provider=Microsoft.ACE.OLEDB.12.0;data source=" & strAdress & ";extended properties=excel 8.0;"
+            pdap1 = New OleDb.OleDbDataAdapter(strSql, pcn)
             pcn.Open()
-            pdap1.Fill(dtbl_program)
+            pdap1.Fill(dtbl)
             pcn.Close()
-            bindExcell = dtbl_program
-        Catch exception1 As Exception
-            FMessegeBox.FarsiMessegeBox.Show(exception1.Message, "نرم افزار حسابداری نمونه", FMessegeBoxButtons.OK, FMessegeBoxIcons.Error)
+            bindExcell = dtbl
+        Catch ex As Exception
+            FMessegeBox.FarsiMessegeBox.Show(ex.Message, "نرم افزار حسابداری نمونه", FMessegeBoxButtons.OK, FMessegeBoxIcons.Error)
             pcn?.Close()
-            bindExcell = dtbl_program
+            bindExcell = dtbl
         End Try
     End Function
 
@@ -223,10 +221,6 @@ Public Class Class1
         Dim ApLO As New SqlDataAdapter
         Dim ApSanavat As New SqlDataAdapter
         Dim dtLO As New DataTable
-        Dim dtSanavat As New DataTable
-        Dim i As Long
-        Dim strSql As String
-        Dim strshartChk As String
         Dim strConnection As String
         Dim NumLastYear As Long
         '///////////////////////////////////////////////////
@@ -311,13 +305,12 @@ Public Class Class1
         Dim Con1 As New System.Data.SqlClient.SqlConnection
         Dim Com As New System.Data.SqlClient.SqlCommand
         Dim MdtAp As New System.Data.SqlClient.SqlDataAdapter
-        Dim Num As Integer
         Con1.ConnectionString = gstrConnectionBastan1 & NameDatatabase & gstrConnectionBastan2
         Con1.Open()
         Com.Connection = Con1
         MdtAp.SelectCommand = Com
         MdtAp.SelectCommand.CommandText = strSql
-        Num = MdtAp.SelectCommand.ExecuteNonQuery()
+        MdtAp.SelectCommand.ExecuteNonQuery()
         Con1.Close()
     End Function
 
@@ -327,9 +320,7 @@ Public Class Class1
     ''' </summary>
     Private Sub Connect()
         Dim cmd As New SqlCommand
-        Dim ada As New SqlDataAdapter
 
-        Dim setting As New AppSetting
         If mCon.State = ConnectionState.Open Then mCon.Close()
         mCon.ConnectionString = GstrConnection
         If mCon.State = ConnectionState.Closed Then mCon.Open()
@@ -353,12 +344,11 @@ Public Class Class1
     Public Sub gAp(strSql)
         Dim ApSql As New SqlDataAdapter
         Dim ComSql As New SqlCommand
-        Dim Num As Long
         Connect()
         ComSql.Connection = mCon
         ApSql.SelectCommand = ComSql
         ApSql.SelectCommand.CommandText = strSql
-        Num = ApSql.SelectCommand.ExecuteNonQuery()
+        ApSql.SelectCommand.ExecuteNonQuery()
         mCon.Close()
     End Sub
 
