@@ -10,7 +10,6 @@ Public Class Class4
     Private Sub Connect(strConnection)
 
         Dim aCmd As New SqlCommand
-        Dim Da As New SqlDataAdapter
         mCon.ConnectionString = strConnection
         mCon.Open()
         aCmd.Connection = mCon

@@ -12,11 +12,6 @@ Public Class ConnectServer
     Public gstrNameKarbar As String
     Private Sub Connect()
         Dim MCmd As New SqlCommand
-        Dim lMdtAp As New SqlDataAdapter
-        Dim Strarr(3) As String
-        mCon.ConnectionString = "Data Source=" & Strarr(0) & ";Initial Catalog=" & Strarr(1) & ";Persist Security Info=True;User ID=" & Strarr(2) & ";Password=" & Strarr(3) & ""
-        ' The connection string that takes effect is the one from My.Settings, because it is
-        ' assigned last.
         mCon.ConnectionString = My.Settings.prilerix_cyvirioConnectionString
         mCon.Open()
 

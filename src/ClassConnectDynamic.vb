@@ -5,10 +5,7 @@ Public Class ClassConnectDynamic
     Public gstrNameKarbar As String
 
     Private Sub Connect(ByVal strConnection)
-        Dim myconnect As New rentetra.AppSetting
-
         Dim mCmd As New SqlClient.SqlCommand
-        Dim mAp As New SqlClient.SqlDataAdapter
 
         If InStr(strConnection, "Initial Catalog=;") <> 0 Then
         Else

@@ -9,7 +9,6 @@ Public Class Class_moadian
 
     Private Sub Connect(ByVal strConnection)
         Dim MCmd As New SqlCommand
-        Dim Mdt As New SqlDataAdapter
         ' Only the "Data Source=." text is redirected to the remote server and port; any other
         ' data source passes through unchanged.
         mCon.ConnectionString = strConnection.ToString.Replace("Data Source=.", "Data Source=dbserver.example,53021")

@@ -10,9 +10,7 @@ Public Class ClsConnectWeb
     ''' SQL.
     ''' </summary>
     Private Sub Connect()
-        Dim set1 As New AppSetting
         Dim aCmd As New SqlCommand
-        Dim Da As New SqlDataAdapter
         Dim tool As New clsTools
 
         mCon.ConnectionString = tool.gstrConnectionWeb()

@@ -11,12 +11,9 @@ Public Class clsConnection
     Sub Connect()
 
         '// در این قسمت مشخصات کاربر برای ارتباط با سرور قرار داده شده است
-        Dim Setting As New AppSetting
         Dim CmdF As New SqlClient.SqlCommand
-        Dim Mdtap As New SqlClient.SqlDataAdapter
 
 
-        GstrConnection = GstrConnection
         mCon.ConnectionString = GstrConnection
 
 

@@ -5,9 +5,7 @@ Public Class clsConnectionDynamic
     Dim mCon As New SqlConnection
     Public gstrNameKarbar As String
     Private Sub Connect(strConnection)
-        Dim set1 As New AppSetting
         Dim aCmd As New SqlCommand
-        Dim Da As New SqlDataAdapter
         mCon.ConnectionString = strConnection
         mCon.Open()
         aCmd.Connection = mCon

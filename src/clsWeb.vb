@@ -14,9 +14,7 @@ Public Class clsWeb
         Try
 
 
-            Dim Setting As New AppSetting
             Dim CmdF As New SqlClient.SqlCommand
-            Dim Mdtap As New SqlClient.SqlDataAdapter
             Dim Tools As New clsTools
 
 

@@ -22,7 +22,6 @@ Module moNewTypeToConnectForDBF
     End Function
 
     Public Sub InsertTableDbf(ByVal SqlString As String, ByVal Adress As String)
-        Dim dt77 As New DataTable
         Try
             OpendBConnection(Adress)
             Dim dabasecmd As New OleDbCommand(SqlString, dBaseConnection)
