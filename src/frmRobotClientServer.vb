@@ -114,7 +114,6 @@ Public Class frmRobotClientServer
         Dim XX As New clsConnectionDynamic
         Dim db2 As New renteTradbDataContext
         Dim objDataInsert As New clsTools
-        Dim objMethod As New clsDastrasi
 
         Dim GtblForooshe As New DataTable
 
@@ -141,7 +140,7 @@ Public Class frmRobotClientServer
             Dim lngShomareFactorForoosh As Long = CLng(GtblForooshe.Rows(rowSanad).Item("fldShomareFactorForoosh"))
 
             Dim FactorPurchaseIndexDetail As Long = -1
-            Dim FactorForooshIndex = CType((From f In db2.tblDaryafts Where f.fldShomareSanad = chu).SingleOrDefault(), tblDaryaft)
+            Dim FactorForooshIndex = (From f In db2.tblDaryafts Where f.fldShomareSanad = chu).SingleOrDefault()
             If FactorForooshIndex IsNot Nothing Then
                 lstCheckDaryafti.Clear()
                 lstCheckDaryafti = db2.ShowCheckDaryafti(CStr(chu)).ToList()
@@ -226,27 +225,27 @@ Public Class frmRobotClientServer
                 ' Each output is turned into text and then converted implicitly to the target
                 ' variable's type. A NULL amount or date comes back as "" and throws when assigned
                 ' to a Decimal or Long.
-                lngDateSanad = Convert.ToString(CmdStore.Parameters("@DateDaryaft").Value.ToString)
-                strSharheSandogh = Convert.ToString(CmdStore.Parameters("@CodeTafzili").Value.ToString)
-                ShalCodeFactor = Convert.ToString(CmdStore.Parameters("@SharheKol").Value.ToString)
-                lngMablaghNaghdDaryaft = Convert.ToString(CmdStore.Parameters("@Naghd").Value.ToString)
-                strMoinSandogh = Convert.ToString(CmdStore.Parameters("@CodeMoinSandoogh").Value.ToString)
-                ShalShomareFactor = Convert.ToString(CmdStore.Parameters("@SNaghd").Value.ToString)
-                lngMablaghBankDaryaft = Convert.ToString(CmdStore.Parameters("@Bank").Value.ToString)
-                strMoinBank = Convert.ToString(CmdStore.Parameters("@CodeMoinBank").Value.ToString)
-                strSharheBank = Convert.ToString(CmdStore.Parameters("@SBank").Value.ToString)
-                lngMablaghBankDaryaft2 = Convert.ToString(CmdStore.Parameters("@Bank2").Value.ToString)
-                strMoinBank2 = Convert.ToString(CmdStore.Parameters("@CodeMoinBank2").Value.ToString)
-                strSharheBank2 = Convert.ToString(CmdStore.Parameters("@SBank2").Value.ToString)
-                lngMablaghBankDaryaft3 = Convert.ToString(CmdStore.Parameters("@Bank3").Value.ToString)
-                strMoinBank3 = Convert.ToString(CmdStore.Parameters("@CodeMoinBank3").Value.ToString)
-                strSharheBank3 = Convert.ToString(CmdStore.Parameters("@SBank3").Value.ToString)
-                lngMablaghCheckDaryaft = Convert.ToString(CmdStore.Parameters("@MablaghCheck").Value.ToString)
-                strSharheCheck = Convert.ToString(CmdStore.Parameters("@SCheck").Value.ToString)
-                lngMablaghTakhfifDaryaft = Convert.ToString(CmdStore.Parameters("@Takhfif").Value.ToString)
-                strSharheTakhfif = Convert.ToString(CmdStore.Parameters("@STakhfif").Value.ToString)
-                strCodeVasete = Convert.ToString(CmdStore.Parameters("@CodeVasete").Value.ToString)
-                strNoeKhata = Convert.ToString(CmdStore.Parameters("@NoeKhata").Value.ToString)
+                lngDateSanad = CmdStore.Parameters("@DateDaryaft").Value.ToString
+                strSharheSandogh = CmdStore.Parameters("@CodeTafzili").Value.ToString
+                ShalCodeFactor = CmdStore.Parameters("@SharheKol").Value.ToString
+                lngMablaghNaghdDaryaft = CmdStore.Parameters("@Naghd").Value.ToString
+                strMoinSandogh = CmdStore.Parameters("@CodeMoinSandoogh").Value.ToString
+                ShalShomareFactor = CmdStore.Parameters("@SNaghd").Value.ToString
+                lngMablaghBankDaryaft = CmdStore.Parameters("@Bank").Value.ToString
+                strMoinBank = CmdStore.Parameters("@CodeMoinBank").Value.ToString
+                strSharheBank = CmdStore.Parameters("@SBank").Value.ToString
+                lngMablaghBankDaryaft2 = CmdStore.Parameters("@Bank2").Value.ToString
+                strMoinBank2 = CmdStore.Parameters("@CodeMoinBank2").Value.ToString
+                strSharheBank2 = CmdStore.Parameters("@SBank2").Value.ToString
+                lngMablaghBankDaryaft3 = CmdStore.Parameters("@Bank3").Value.ToString
+                strMoinBank3 = CmdStore.Parameters("@CodeMoinBank3").Value.ToString
+                strSharheBank3 = CmdStore.Parameters("@SBank3").Value.ToString
+                lngMablaghCheckDaryaft = CmdStore.Parameters("@MablaghCheck").Value.ToString
+                strSharheCheck = CmdStore.Parameters("@SCheck").Value.ToString
+                lngMablaghTakhfifDaryaft = CmdStore.Parameters("@Takhfif").Value.ToString
+                strSharheTakhfif = CmdStore.Parameters("@STakhfif").Value.ToString
+                strCodeVasete = CmdStore.Parameters("@CodeVasete").Value.ToString
+                strNoeKhata = CmdStore.Parameters("@NoeKhata").Value.ToString
 
             End If
 
@@ -308,8 +307,6 @@ Public Class frmRobotClientServer
             GtblRizeForoosh.Columns.Add("fldGheimatMasrafkonande")
             GtblRizeForoosh.Columns.Add("fldCodeMasterEshantion")
 
-
-            Dim sw = GtblForooshe.Rows.Count
 
             Dim GtblMoshtariFoo As String = Nothing
 
@@ -469,8 +466,8 @@ Public Class frmRobotClientServer
             End Try
             ' @strResult holds either the new invoice number in the main database or "error". Only
             ' those two cases are handled below.
-            Dim ShomareSanadFac = Convert.ToString(CmdStore.Parameters("@strResult").Value.ToString)
-            Dim SandogRec = Convert.ToString(CmdStore.Parameters("@strResult2").Value.ToString)
+            Dim ShomareSanadFac = CmdStore.Parameters("@strResult").Value.ToString
+            Dim SandogRec = CmdStore.Parameters("@strResult2").Value.ToString
 
             ' Clearing the parameters happens after the outputs have been read, because it removes
             ' them from the command.

@@ -1,2 +1,0 @@
-Public Class clsDastrasi
-End Class
