@@ -105,22 +105,22 @@ Public Class frmRobotClientServer
 
     Private Sub btnEnteghal_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnEnteghal.Click
         Dim db As New Class1
-        Dim shtr As String = txtConnectionClient.Text
-        Dim ShomareCheck As String
-        Dim lngShomareDaryaft, rowSanadServer, rowSanad, lngCheckDate, lngDateSanad, HasShomareCheck, lngMablaghCheckHa As Long
+        Dim strConnectionClient As String = txtConnectionClient.Text
+        Dim strDateFactor As String
+        Dim lngShomareDaryaft, rowSanadServer, rowSanad, lngDateFactor, lngDateSanad, HasShomareCheck, lngMablaghCheckHa As Long
         Dim lngMablaghNaghdDaryaft, lngMablaghBankDaryaft, lngMablaghBankDaryaft2, lngMablaghBankDaryaft3, lngMablaghTakhfifDaryaft, lngMablaghCheckDaryaft As Decimal
         Dim strSharheSandogh, strMoinSandogh, strSharheBank, strMoinBank, strSharheBank2, strMoinBank2, strSharheBank3, strMoinBank3, strSharheCheck, strSharheTakhfif, strCodeVasete, strNoeKhata, ShalShomareFactor, ShalCodeFactor As String
         Dim lstCheckDaryafti As New List(Of ShowCheckDaryaftiResult)
-        Dim XX As New clsConnectionDynamic
+        Dim dbClient As New clsConnectionDynamic
         Dim db2 As New renteTradbDataContext
-        Dim objDataInsert As New clsTools
+        Dim tools As New clsTools
 
         Dim GtblForooshe As New DataTable
 
         ' Only branch invoices whose fldShomareFactorServer is still null are picked. That column
         ' is set after a successful insert into the main database, so a rerun skips invoices
         ' already transferred and retries any left unlinked.
-        GtblForooshe = XX.GDtTB("SELECT ID, fldShomareFactorForoosh, fldShomareSanad, fldDate, fldSharhFactor, fldCodeVasete, fldCodeVasete2, fldShomareFactorServer, fldShomareFactorClient FROM tblForoosh Where fldShomareFactorServer Is NUll", shtr)
+        GtblForooshe = dbClient.GDtTB("SELECT ID, fldShomareFactorForoosh, fldShomareSanad, fldDate, fldSharhFactor, fldCodeVasete, fldCodeVasete2, fldShomareFactorServer, fldShomareFactorClient FROM tblForoosh Where fldShomareFactorServer Is NUll", strConnectionClient)
 
         rowSanadServer = GtblForooshe.Rows.Count
         For rowSanad = 0 To rowSanadServer - 1
@@ -130,29 +130,29 @@ Public Class frmRobotClientServer
 
             ' Underscores are removed before parsing. If the text still isn't a whole number,
             ' TryParse sets the date to 0 and 0 is what is sent.
-            ShomareCheck = GtblForooshe.Rows(rowSanad).Item("fldDate")
-            ShomareCheck = ShomareCheck.Replace("_", "")
+            strDateFactor = GtblForooshe.Rows(rowSanad).Item("fldDate")
+            strDateFactor = strDateFactor.Replace("_", "")
 
-            Long.TryParse(ShomareCheck, lngCheckDate)
+            Long.TryParse(strDateFactor, lngDateFactor)
 
 
-            Dim chu As Long = CLng(GtblForooshe.Rows(rowSanad).Item("fldShomareSanad"))
+            Dim lngShomareSanad As Long = CLng(GtblForooshe.Rows(rowSanad).Item("fldShomareSanad"))
             Dim lngShomareFactorForoosh As Long = CLng(GtblForooshe.Rows(rowSanad).Item("fldShomareFactorForoosh"))
 
             Dim FactorPurchaseIndexDetail As Long = -1
-            Dim FactorForooshIndex = (From f In db2.tblDaryafts Where f.fldShomareSanad = chu).SingleOrDefault()
-            If FactorForooshIndex IsNot Nothing Then
+            Dim rowDaryaft = (From f In db2.tblDaryafts Where f.fldShomareSanad = lngShomareSanad).SingleOrDefault()
+            If rowDaryaft IsNot Nothing Then
                 lstCheckDaryafti.Clear()
-                lstCheckDaryafti = db2.ShowCheckDaryafti(CStr(chu)).ToList()
+                lstCheckDaryafti = db2.ShowCheckDaryafti(CStr(lngShomareSanad)).ToList()
             End If
 
             Try
                 ' The receipt is found by the invoice's document number. Any failure, including no
                 ' matching row, gives 0, and 0 means no receipt data is fetched and no cheques are
                 ' sent.
-                lngShomareDaryaft = XX.GDtTB("Select fldShomareDaryaft from tblDaryaft where fldShomareSanad =" & chu, shtr).Rows(0).Item("fldShomareDaryaft")
+                lngShomareDaryaft = dbClient.GDtTB("Select fldShomareDaryaft from tblDaryaft where fldShomareSanad =" & lngShomareSanad, strConnectionClient).Rows(0).Item("fldShomareDaryaft")
 
-            Catch dtt As Exception
+            Catch ex As Exception
                 lngShomareDaryaft = 0
             End Try
 
@@ -163,7 +163,7 @@ Public Class frmRobotClientServer
             ' ShowDaryaftInfoChandBank returns, or the returned text is cut to fit.
             If lngShomareDaryaft > 0 Then
 
-                Con.ConnectionString = shtr
+                Con.ConnectionString = strConnectionClient
                 CmdStore.Connection = Con
                 CmdStore.CommandType = CommandType.StoredProcedure
                 Con.Open()
@@ -308,52 +308,52 @@ Public Class frmRobotClientServer
             GtblRizeForoosh.Columns.Add("fldCodeMasterEshantion")
 
 
-            Dim GtblMoshtariFoo As String = Nothing
+            Dim strCodeVaseteFactor As String = Nothing
 
             Try
-                GtblMoshtariFoo = GtblForooshe.Rows(rowSanad).Item("fldCodeVasete")
+                strCodeVaseteFactor = GtblForooshe.Rows(rowSanad).Item("fldCodeVasete")
             Catch ex As Exception
 
             End Try
 
-            Dim VasetF2 As String = Nothing
+            Dim strCodeVasete2Factor As String = Nothing
 
             Try
-                VasetF2 = GtblForooshe.Rows(rowSanad).Item("fldCodeVasete2")
+                strCodeVasete2Factor = GtblForooshe.Rows(rowSanad).Item("fldCodeVasete2")
             Catch ex As Exception
 
             End Try
 
             ' "0" is the value that skips the commission lookup below.
-            If GtblMoshtariFoo Is Nothing Then GtblMoshtariFoo = "0"
+            If strCodeVaseteFactor Is Nothing Then strCodeVaseteFactor = "0"
 
-            Dim ScodePoorsantVC As String
-            Dim CodePorsanTV As Integer
+            Dim strCodeSuperVizor As String
+            Dim CodePoorsant As Integer
 
             ' The supervisor code is looked up only for a real intermediary code. Otherwise "0" is
             ' sent.
-            If GtblMoshtariFoo <> "0" Then
-                db2.InfoPoorsantVizitor(GtblMoshtariFoo, CodePorsanTV, ScodePoorsantVC, CodePorsanTV)
+            If strCodeVaseteFactor <> "0" Then
+                db2.InfoPoorsantVizitor(strCodeVaseteFactor, CodePoorsant, strCodeSuperVizor, CodePoorsant)
             Else
-                ScodePoorsantVC = "0"
+                strCodeSuperVizor = "0"
             End If
-            Dim tbl = XX.GDtTB("SELECT       ID, fldShomareSanad, fldShomareFactor, fldCodeVasete, fldCodeTafsili, fldCodeUser, fldRadif, fldCodeAnbar, fldCodeKala, fldSharhKala, fldTedadCarton, fldTedadJoz, fldFeeJoz, fldFeeYekCarton, fldFeeKol, 
+            Dim tbl = dbClient.GDtTB("SELECT       ID, fldShomareSanad, fldShomareFactor, fldCodeVasete, fldCodeTafsili, fldCodeUser, fldRadif, fldCodeAnbar, fldCodeKala, fldSharhKala, fldTedadCarton, fldTedadJoz, fldFeeJoz, fldFeeYekCarton, fldFeeKol, 
                          fldDarsadTakhfif, fldMablaghTakhfif, fldFeeVahed1BadAzTakhfif, fldFeeVahed2BadAzTakhfif, fldArzeshAfzode, fldFeeKolBadAzTakhfif, fldMablaghKhales, fldType, fldDate, fldTime, fldShomareEnteghal, fldShomareBargasht, 
                          fldDateEngheza, fldShomareAmani, fldDateUpdate, fldEshantion, fldGhymatMasrafkonande, fldCodeVasete2, fldCodeMasterEshantion
                     FROM            tblRizeForoosh
-                    where fldShomareFactor=" & lngShomareFactorForoosh, shtr)
+                    where fldShomareFactor=" & lngShomareFactorForoosh, strConnectionClient)
             Dim rowcnt = tbl.Rows.Count
 
             ' Each line is copied without its branch document and invoice numbers (0 is sent in
             ' both). The date is the invoice date, and the time is this machine's current time.
             For rw = 0 To rowcnt - 1
-                GtblRizeForoosh.Rows.Add(0, 0, GtblMoshtariFoo, VasetF2, tbl.Rows(rw).Item("fldCodeTafsili"), tbl.Rows(rw).Item("fldCodeUser"), tbl.Rows(rw).Item("fldRadif"), tbl.Rows(rw).Item("fldCodeAnbar"), tbl.Rows(rw).Item("fldCodeKala"), tbl.Rows(rw).Item("fldSharhKala"), tbl.Rows(rw).Item("fldTedadCarton"), tbl.Rows(rw).Item("fldTedadJoz"), tbl.Rows(rw).Item("fldFeeJoz"), tbl.Rows(rw).Item("fldFeeYekCarton"), tbl.Rows(rw).Item("fldFeeKol"), tbl.Rows(rw).Item("fldDarsadTakhfif"), tbl.Rows(rw).Item("fldMablaghTakhfif"), tbl.Rows(rw).Item("fldFeeVahed1BadAzTakhfif"), tbl.Rows(rw).Item("fldFeeVahed2BadAzTakhfif"), tbl.Rows(rw).Item("fldArzeshAfzode"), tbl.Rows(rw).Item("fldFeeKolBadAzTakhfif"), tbl.Rows(rw).Item("fldMablaghKhales"), "Foroosh", lngCheckDate, objDataInsert.TimeNow(), tbl.Rows(rw).Item("fldDateEngheza"), tbl.Rows(rw).Item("fldEshantion"), tbl.Rows(rw).Item("fldGhymatMasrafkonande"), tbl.Rows(rw).Item("fldCodeMasterEshantion"))
+                GtblRizeForoosh.Rows.Add(0, 0, strCodeVaseteFactor, strCodeVasete2Factor, tbl.Rows(rw).Item("fldCodeTafsili"), tbl.Rows(rw).Item("fldCodeUser"), tbl.Rows(rw).Item("fldRadif"), tbl.Rows(rw).Item("fldCodeAnbar"), tbl.Rows(rw).Item("fldCodeKala"), tbl.Rows(rw).Item("fldSharhKala"), tbl.Rows(rw).Item("fldTedadCarton"), tbl.Rows(rw).Item("fldTedadJoz"), tbl.Rows(rw).Item("fldFeeJoz"), tbl.Rows(rw).Item("fldFeeYekCarton"), tbl.Rows(rw).Item("fldFeeKol"), tbl.Rows(rw).Item("fldDarsadTakhfif"), tbl.Rows(rw).Item("fldMablaghTakhfif"), tbl.Rows(rw).Item("fldFeeVahed1BadAzTakhfif"), tbl.Rows(rw).Item("fldFeeVahed2BadAzTakhfif"), tbl.Rows(rw).Item("fldArzeshAfzode"), tbl.Rows(rw).Item("fldFeeKolBadAzTakhfif"), tbl.Rows(rw).Item("fldMablaghKhales"), "Foroosh", lngDateFactor, tools.TimeNow(), tbl.Rows(rw).Item("fldDateEngheza"), tbl.Rows(rw).Item("fldEshantion"), tbl.Rows(rw).Item("fldGhymatMasrafkonande"), tbl.Rows(rw).Item("fldCodeMasterEshantion"))
             Next
 
 
             If lngShomareDaryaft > 0 Then
 
-                Dim tblCheckDaryafti As DataTable = XX.GDtTB("Select ID,fldShomareCheck,fldsayad,fldShaba,fldShomareHesab,fldDateSarResid,fldCodeBank,fldShobe,fldSharheDaryaft,fldMablagh,fldMablagh from tblCheckeDaryafti Where fldShomareDaryaft=" & lngShomareDaryaft, shtr)
+                Dim tblCheckDaryafti As DataTable = dbClient.GDtTB("Select ID,fldShomareCheck,fldsayad,fldShaba,fldShomareHesab,fldDateSarResid,fldCodeBank,fldShobe,fldSharheDaryaft,fldMablagh,fldMablagh from tblCheckeDaryafti Where fldShomareDaryaft=" & lngShomareDaryaft, strConnectionClient)
 
                 Dim intHasRowCheckDaryafti = tblCheckDaryafti.Rows.Count
                 HasShomareCheck = intHasRowCheckDaryafti
@@ -377,30 +377,30 @@ Public Class frmRobotClientServer
             Con = New SqlClient.SqlConnection
             ' Everything before this point reads from the branch through the connection string in
             ' the text box. The insert below writes to the main database through
-            ' objDataInsert.gstrConnection.
-            Con.ConnectionString = objDataInsert.gstrConnection
+            ' tools.gstrConnection.
+            Con.ConnectionString = tools.gstrConnection
 
             CmdStore.Connection = Con
             CmdStore.CommandType = CommandType.StoredProcedure
 
             ' The invoice total and VAT are summed on the branch. An invoice with no lines yields
             ' NULL sums, and the Try blocks below then skip the assignment.
-            Dim GtblFooEx = XX.GDtTB("SELECT        SUM(fldArzeshAfzode) AS SumArzesh, SUM(fldFeeKolBadAzTakhfif) AS SumFactor
+            Dim GtblSumFactor = dbClient.GDtTB("SELECT        SUM(fldArzeshAfzode) AS SumArzesh, SUM(fldFeeKolBadAzTakhfif) AS SumFactor
                         FROM            tblRizeForoosh
-                        WHERE        fldShomareFactor =" & lngShomareFactorForoosh, shtr)
+                        WHERE        fldShomareFactor =" & lngShomareFactorForoosh, strConnectionClient)
 
             ' Decimal sums are rounded into Long using round-half-to-even, so 1250.5 becomes 1250
             ' and 1251.5 becomes 1252.
-            Dim CmdExForoosh As Long
-            Dim CmdArzeshAfzode As Long
+            Dim lngMablaghKolFactor As Long
+            Dim lngArzeshAfzode As Long
             Try
-                CmdExForoosh = GtblFooEx.Rows(0).Item("SumFactor")
+                lngMablaghKolFactor = GtblSumFactor.Rows(0).Item("SumFactor")
             Catch ex As Exception
 
             End Try
 
             Try
-                CmdArzeshAfzode = GtblFooEx.Rows(0).Item("SumArzesh")
+                lngArzeshAfzode = GtblSumFactor.Rows(0).Item("SumArzesh")
             Catch ex As Exception
 
             End Try
@@ -421,17 +421,17 @@ Public Class frmRobotClientServer
             CmdStore.Parameters.AddWithValue("@fldSharhfactor", "")
             CmdStore.Parameters.AddWithValue("@fldShomarefactor", 1)
             CmdStore.Parameters.AddWithValue("@fldShomaresanad", 100)
-            CmdStore.Parameters.AddWithValue("@fldDate", lngCheckDate)
+            CmdStore.Parameters.AddWithValue("@fldDate", lngDateFactor)
             CmdStore.Parameters.AddWithValue("@fldCodeTafsili", tbl.Rows(0).Item("fldCodeTafsili"))
             Dim lngMablaghPorsantSuperVizor As Double = 0
-            CmdStore.Parameters.AddWithValue("@fldCodeSuperVizor", ScodePoorsantVC)
+            CmdStore.Parameters.AddWithValue("@fldCodeSuperVizor", strCodeSuperVizor)
             CmdStore.Parameters.AddWithValue("@lngMablaghPorsantSuperVizor", lngMablaghPorsantSuperVizor)
             CmdStore.Parameters.AddWithValue("@fldCodeVasete", "0")
             CmdStore.Parameters.AddWithValue("@fldCodeVasete2", "0")
             CmdStore.Parameters.AddWithValue("@lngMablaghPorsant", 0)
             CmdStore.Parameters.AddWithValue("@lngHazineHamlVaNaghl", 0)
-            CmdStore.Parameters.AddWithValue("@lngArzeshAfzode", CmdArzeshAfzode)
-            CmdStore.Parameters.AddWithValue("@lngMablaghKolFactor", CmdExForoosh)
+            CmdStore.Parameters.AddWithValue("@lngArzeshAfzode", lngArzeshAfzode)
+            CmdStore.Parameters.AddWithValue("@lngMablaghKolFactor", lngMablaghKolFactor)
             CmdStore.Parameters.AddWithValue("@lngCodeSandoghDaryaft", strMoinSandogh)
             CmdStore.Parameters.AddWithValue("@lngCodeBankDaryaft", strMoinBank)
             CmdStore.Parameters.AddWithValue("@lngCodeBankDaryaft2", strMoinBank2)
@@ -466,7 +466,7 @@ Public Class frmRobotClientServer
             End Try
             ' @strResult holds either the new invoice number in the main database or "error". Only
             ' those two cases are handled below.
-            Dim ShomareSanadFac = CmdStore.Parameters("@strResult").Value.ToString
+            Dim strShomareFactorServer = CmdStore.Parameters("@strResult").Value.ToString
             Dim SandogRec = CmdStore.Parameters("@strResult2").Value.ToString
 
             ' Clearing the parameters happens after the outputs have been read, because it removes
@@ -477,16 +477,16 @@ Public Class frmRobotClientServer
             ' number. The main row stores the branch number and the branch row stores the main
             ' number. The branch row is marked last, so if that update fails the invoice is picked
             ' again on the next run.
-            If IsNumeric(ShomareSanadFac) Then
-                Dim lngShomareSanadFac As Long = CLng(ShomareSanadFac)
-                db.GAp("update tblForoosh set fldShomareFactorClient=" & lngShomareFactorForoosh & " Where fldShomareFactorForoosh=" & lngShomareSanadFac)
-                XX.GAp("update tblForoosh set fldShomareFactorServer=" & lngShomareSanadFac & " Where fldShomareFactorForoosh=" & lngShomareFactorForoosh, shtr)
+            If IsNumeric(strShomareFactorServer) Then
+                Dim lngShomareFactorServer As Long = CLng(strShomareFactorServer)
+                db.GAp("update tblForoosh set fldShomareFactorClient=" & lngShomareFactorForoosh & " Where fldShomareFactorForoosh=" & lngShomareFactorServer)
+                dbClient.GAp("update tblForoosh set fldShomareFactorServer=" & lngShomareFactorServer & " Where fldShomareFactorForoosh=" & lngShomareFactorForoosh, strConnectionClient)
             End If
 
             ' An "error" result stops the whole run. Invoices transferred earlier in this run stay
             ' linked, and the rest keep a null server number for the next run. The final summary
             ' message is not shown in this case.
-            If ShomareSanadFac = "error" Then
+            If strShomareFactorServer = "error" Then
                 FarsiMessegeBox.Show("خطا در عملیات ذخیره سازی", "نرم افزار حسابداری نمونه", FMessegeBoxButtons.OK, FMessegeBoxIcons.Error)
                 Exit Sub
             End If
