@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports rentetra
 
-''' <summary>Job 10: each helper class runs its command on its own connection source and reads real rows.</summary>
+''' <summary>Each helper class runs its command on its own connection source and reads real rows.</summary>
 <Collection("App")>
 Public Class DatabaseHelperTests
 

@@ -1,6 +1,6 @@
 Imports rentetra
 
-''' <summary>Jobs 5, 7, 8, 9 and 11: the windows and classes that work on the database, end to end.</summary>
+''' <summary>The windows and classes that work on the database, end to end.</summary>
 <Collection("App")>
 Public Class DatabaseJobTests
     Private ReadOnly db As New Class1

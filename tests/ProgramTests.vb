@@ -1,6 +1,6 @@
 Imports rentetra
 
-''' <summary>Jobs 1-4 and 12-15: start, main window, F5 calculator, close question, amounts in words, settings, keyboard, OLE DB.</summary>
+''' <summary>Start, main window, F5 calculator, close question, amounts in words, settings, keyboard, OLE DB.</summary>
 <Collection("App")>
 Public Class ProgramTests
 

@@ -1,7 +1,7 @@
 Imports System.Net
 Imports rentetra
 
-''' <summary>Job 6: frmSupportApi against the support API stand-in, as a user works it.</summary>
+''' <summary>frmSupportApi against the support API stand-in, as a user works it.</summary>
 <Collection("App")>
 Public Class SupportApiTests
 
